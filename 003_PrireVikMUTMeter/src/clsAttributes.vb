@@ -133,22 +133,26 @@ Public Class clsAttributes
 
   End Function
 
-  Public Function Item(ByVal strItem As String) As clsAttribute
+  Default Public ReadOnly Property Item(ByVal strItem As String) As clsAttribute
+    Get
     Try
       ' An unknown key or index gives Nothing rather than an exception.
       Item = mcolItems.Item(strItem)
     Catch ex As Exception
       Item = Nothing
     End Try
-  End Function
+    End Get
+  End Property
 
-  Public Function Item(ByVal intIndex As Integer) As clsAttribute
+  Default Public ReadOnly Property Item(ByVal intIndex As Integer) As clsAttribute
+    Get
     Try
       Item = mcolItems.Item(intIndex)
     Catch ex As Exception
       Item = Nothing
     End Try
-  End Function
+    End Get
+  End Property
   Public Function Remove(ByVal intIndex As Integer) As Boolean
     Try
       mcolItems.Remove(intIndex)

@@ -156,7 +156,8 @@ Public Class clsCategories
 	''' <summary>
 	''' Returns Nothing both for an unknown name and for any lookup error.
 	''' </summary>
-	Public Function Item(ByVal strItem As String) As clsCategory
+	Default Public ReadOnly Property Item(ByVal strItem As String) As clsCategory
+		Get
 		Try
 			If colItems.Exists(strItem) Then
 				Return colItems.Item(strItem)
@@ -166,18 +167,21 @@ Public Class clsCategories
 		Catch ex As Exception
 			Item = Nothing
 		End Try
-	End Function
+		End Get
+	End Property
 	
 	''' <summary>
 	''' Returns Nothing for any index the collection rejects.
 	''' </summary>
-	Public Function Item(ByVal intIndex As Integer) As clsCategory
+	Default Public ReadOnly Property Item(ByVal intIndex As Integer) As clsCategory
+		Get
 		Try
 			Item = colItems.Item(intIndex)
 		Catch ex As Exception
 			Item = Nothing
 		End Try
-	End Function
+		End Get
+	End Property
 
 	''' <summary>
 	''' Only categories already in the collection receive a translation, so the attributes must be
@@ -237,7 +241,7 @@ Public Class clsCategories
 			'usage data
 			dsMiscData = objSQL.GetMiscOptions(objMeter.CoreMeterID)
 			If dsMiscData IsNot Nothing Then
-				dsData = objSQL.GetAttributes(objMeter.CoreMeterID, objMeter.Hardware, objMeter.HWBytes, objMeter.SWBytes, mblnConfigMode, objMeter.MeterLG_Type, objMeter.HWBytes)
+				dsData = objSQL.GetAttributes(objMeter.CoreMeterID, objMeter.MeterFamilyID, objMeter.HWBytes, objMeter.SWBytes, mblnConfigMode, objMeter.MeterLG_Type, objMeter.HWBytes)
 				If Not (dsData Is Nothing) Then
 					For Each objRow In dsData.Tables(0).Rows
 						'********************************************************************
@@ -381,11 +385,12 @@ Public Class clsCategories
 		Dim objItem As clsCategory = Nothing
 		
 		Try
-			If colItems.Contains("miscelaneous") Then
+			If colItems.Contains("Miscellaneous") Then
 				objItem = colItems.Item("Miscellaneous")
 				colItems.Remove(objItem)
+				objItem = Nothing
 			End If
-			' Created when no Miscellaneous category was taken from the collection. Supported
+			' Created afresh on every refresh, any earlier one having been removed above. Supported
 			' keeps its default of False.
 			If objItem Is Nothing Then
 				objItem = New clsCategory
@@ -394,7 +399,7 @@ Public Class clsCategories
 				colItems.Add(objItem, "Miscellaneous")
 			End If
 			objAttributes = objItem.Attributes
-			dsData = objSQL.GetMiscAttributes(objMeter.CoreMeterID, objMeter.Hardware)
+			dsData = objSQL.GetMiscAttributes(objMeter.CoreMeterID, objMeter.MeterFamilyID)
 			' A missing dataset throws here and is caught below, so CurrentError starts with
 			' "Internal Error: ".
 			If (dsData.Tables.Count > 0) Then 'Success

@@ -337,7 +337,6 @@ Public Class clsSQL
             eException = Nothing
             ' Clearing the connector here means the next method that checks for Nothing builds a
             ' new connector from the current ServerName, Database and credential properties.
-            ' Methods without that check find Nothing until another method recreates it.
             mobjDBConnector = Nothing
         End Try
 
@@ -717,8 +716,7 @@ Public Class clsSQL
 
             objDataset = New DataSet
 
-            ' This method never calls initAmpyObject and needs mobjDBConnector to exist already.
-            ' If it does not, the NullReferenceException is caught and Nothing is returned.
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUser)
             eException = mobjDBConnector.RunStoredProcedure("GetUserOptions", objParamNames, objDataset)
 
@@ -758,6 +756,7 @@ Public Class clsSQL
 
             sharp = CShort(strUser.Length)
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUser)
             eException = mobjDBConnector.RunStoredProcedure("GetFormValues", objParamNames, objDataset)
 
@@ -798,6 +797,7 @@ Public Class clsSQL
 
 
             ' ADD TO FORMS TABLE
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUsername)
             mobjDBConnector.AddParamToCollection(objParamNames, "@MainTop", SqlDbType.Int, ParameterDirection.Input, CType(intMainTop, Integer))
             mobjDBConnector.AddParamToCollection(objParamNames, "@MainLeft", SqlDbType.Int, ParameterDirection.Input, CType(intMainLeft, Integer))
@@ -856,6 +856,7 @@ Public Class clsSQL
             ' add settings to user options table
 
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUserName)
             mobjDBConnector.AddParamToCollection(objParamNames, "@AlwaysOnTop", SqlDbType.Bit, ParameterDirection.Input, blnAlwaysOnTop)
             mobjDBConnector.AddParamToCollection(objParamNames, "@InfoTips", SqlDbType.Bit, ParameterDirection.Input, blnInfoTips)
@@ -912,6 +913,7 @@ Public Class clsSQL
 
             objDataset = New DataSet
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Developer", SqlDbType.Bit, ParameterDirection.Input, blnDeveloper)
             ' The procedure name is passed in lowercase. Error text uses FetchUserLevels.
             eException = mobjDBConnector.RunStoredProcedure("getuserlevels", objParamNames, objDataset)
@@ -950,6 +952,7 @@ Public Class clsSQL
 
             objDataset = New DataSet
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             eException = mobjDBConnector.RunStoredProcedure("GetLanguages", objParamNames, objDataset)
 
             If eException Is Nothing Then
@@ -984,6 +987,7 @@ Public Class clsSQL
 
             objParamNames = New ArrayList
             objDataset = New DataSet
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUsername)
             eException = mobjDBConnector.RunStoredProcedure("GetUserLanguage", objParamNames, objDataset)
 
@@ -1019,6 +1023,7 @@ Public Class clsSQL
 
             objParamNames = New ArrayList
             objDataset = New DataSet
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@UserLevel", SqlDbType.Int, ParameterDirection.Input, 10, intUserLevel)
             mobjDBConnector.AddParamToCollection(objParamNames, "@Admin", SqlDbType.Bit, ParameterDirection.Input, 1, intAdmin)
             eException = mobjDBConnector.RunStoredProcedure("getuseraccesslevels", objParamNames, objDataset)
@@ -1053,6 +1058,7 @@ Public Class clsSQL
         Try
 
             objParamNames = New ArrayList
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUsername)
             mobjDBConnector.AddParamToCollection(objParamNames, "@LanguagesID", SqlDbType.Int, ParameterDirection.Input, 4, intLanguageID)
             ' This overload takes no DataSet, so any rows the procedure returns are not read. The
@@ -1089,6 +1095,7 @@ Public Class clsSQL
         Try
 
             objParamNames = New ArrayList
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUsername)
             mobjDBConnector.AddParamToCollection(objParamNames, "@UserlevelID", SqlDbType.Int, ParameterDirection.Input, intLevel)
             mobjDBConnector.AddParamToCollection(objParamNames, "@Password", SqlDbType.NVarChar, ParameterDirection.Input, 25, strEncPassword)
@@ -1127,6 +1134,7 @@ Public Class clsSQL
         Try
 
             objParamNames = New ArrayList
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUsername)
             ' Success writes the username to the console.
             eException = mobjDBConnector.RunStoredProcedure("DeleteUser", objParamNames) 'Execute DeleteUser stored procedure
@@ -1163,6 +1171,7 @@ Public Class clsSQL
         Try
 
             objParamNames = New ArrayList
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Developer", SqlDbType.Bit, ParameterDirection.Input, blnDeveloper)
             objDataset = New DataSet
             eException = mobjDBConnector.RunStoredProcedure("getusers", objParamNames, objDataset)
@@ -1203,6 +1212,7 @@ Public Class clsSQL
 
             ' The sign-on is bound as VarChar with size 25. The same binding is used by the other
             ' sign-on lookups below.
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@SignOn", SqlDbType.VarChar, ParameterDirection.Input, 25, strSignOn) 'Input strSignOn
             eException = mobjDBConnector.RunStoredProcedure("GetConfigBytesAddress", objParamNames, dsData) 'Execute GetConfigBytesAddress stored procedure:
 
@@ -1258,6 +1268,7 @@ Public Class clsSQL
             objParamNames = New ArrayList
             dsData = New DataSet
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@SignOn", SqlDbType.VarChar, ParameterDirection.Input, 25, strSignOn) 'Input strSignOn
             eException = mobjDBConnector.RunStoredProcedure("GetConfigBytesAddressInfo", objParamNames, dsData) 'Execute GetConfigBytesAddressInfo stored procedure:
 
@@ -1314,6 +1325,7 @@ Public Class clsSQL
             dsData = New DataSet
 
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@SignOn", SqlDbType.VarChar, ParameterDirection.Input, 25, strSignOn)
             mobjDBConnector.AddParamToCollection(objParamNames, "@FRAMHWBytes", SqlDbType.VarChar, ParameterDirection.Input, 20, strBytes)
             ' STR_PROCEDURENAME is both the procedure run and the name in error text.
@@ -1355,6 +1367,7 @@ Public Class clsSQL
             dsData = New DataSet
 
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@SignOn", SqlDbType.VarChar, ParameterDirection.Input, 25, strSignOn)
             mobjDBConnector.AddParamToCollection(objParamNames, "@FRAMSWBytes", SqlDbType.VarChar, ParameterDirection.Input, 20, strBytes)
             eException = mobjDBConnector.RunStoredProcedure(STR_PROCEDURENAME, objParamNames, dsData)
@@ -1394,9 +1407,8 @@ Public Class clsSQL
             objParamNames = New ArrayList
 
 
-            ' The With block reads mobjDBConnector once. This method never calls initAmpyObject,
-            ' so the connector must already exist. If it is Nothing, the first member call throws
-            ' and the CONFIG100 path returns Nothing.
+            ' The With block reads mobjDBConnector once.
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             With mobjDBConnector
                 .AddParamToCollection(objParamNames, "@CoreMeterId", SqlDbType.Int, ParameterDirection.Input, intMeterId)
                 .AddParamToCollection(objParamNames, "@MeterFamilyID", SqlDbType.Int, ParameterDirection.Input, intMeterFamilyID)
@@ -1463,6 +1475,7 @@ Public Class clsSQL
             objParamNames = New ArrayList
             dsData = New DataSet
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@CoreHWOptionId", SqlDbType.Int, ParameterDirection.Input, intCoreHWOptionId) 'Input intCoreHWOptionId
             mobjDBConnector.AddParamToCollection(objParamNames, "@MeterFamilyID", SqlDbType.Int, ParameterDirection.Input, intMeterFamilyID) 'Input intMeterFamilyID
 
@@ -1501,6 +1514,7 @@ Public Class clsSQL
             objParamNames = New ArrayList
             dsData = New DataSet
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@CoreHWOptionId", SqlDbType.Int, ParameterDirection.Input, CType(intCoreHWOptionId, Integer)) 'Input intCoreHWOptionId
 
             eException = mobjDBConnector.RunStoredProcedure("GetMiscOptions", objParamNames, dsData)
@@ -1540,6 +1554,7 @@ Public Class clsSQL
             objDataset = New DataSet
             ' No parameters are added. An empty ArrayList is passed to keep the overload that
             ' fills a DataSet.
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             eException = mobjDBConnector.RunStoredProcedure("GetLoginLog", objParamNames, objDataset)
 
             If eException Is Nothing Then
@@ -1583,6 +1598,7 @@ Public Class clsSQL
             objDataset = New DataSet
 
 
+            If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@UserName", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUser)
             mobjDBConnector.AddParamToCollection(objParamNames, "@logintime", SqlDbType.DateTime, ParameterDirection.Input, ndate)
 
@@ -1613,8 +1629,7 @@ Public Class clsSQL
     ''' </summary>
     Private Sub initAmpyObject()
 
-        ' This runs lazily from methods that find mobjDBConnector is Nothing. Methods that skip
-        ' that check depend on one of those having run first.
+        ' This runs lazily from methods that find mobjDBConnector is Nothing.
         mobjDBConnector = New clsConnection
 
         mobjDBConnector.ServerName = mstrServername

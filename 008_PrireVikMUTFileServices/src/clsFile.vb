@@ -11,7 +11,7 @@ Public Class clsFile
 
     Public Event Progress()
 
-    Private CRLF As String = Environment.NewLine()
+    Private CRLF As String = vbCrLf
 
     Private TAB As String = Chr(9)
 
