@@ -130,7 +130,7 @@ Public Class clsAttachDB
     Public Function InitialiseDatabase(ByVal strSqlPath As String) As Boolean
         If strSqlPath <> "" Then
             mstrSQLPath = strSqlPath
-            Exit Function
+            Return True
         Else
             Return False
         End If

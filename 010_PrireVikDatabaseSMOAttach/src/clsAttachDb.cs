@@ -224,7 +224,7 @@ namespace PrireVik.Database.SMOAttach
 						if(!System.IO.Directory.Exists(AppDirPath + @"\BACKUP\"))
 							System.IO.Directory.CreateDirectory(AppDirPath + @"\BACKUP\");
 
-						File.Copy(this.mstrPathToApplicationsMdf,AppDirPath + @"\BACKUP\" + strFilePathAndName);
+						File.Copy(strFileName,AppDirPath + @"\BACKUP\" + strFilePathAndName);
 					}
 
 					return File.Exists(strAbsoluteDestFile);

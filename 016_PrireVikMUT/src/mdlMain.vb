@@ -28,6 +28,10 @@ Public Module mdlMain
 
         Application.EnableVisualStyles()
 
+        If Not AttachDatabase(objXMLStartup) Then
+            Exit Sub
+        End If
+
         If New frmLogOn().ShowDialog() <> DialogResult.OK Then
             Exit Sub
         End If
@@ -41,5 +45,46 @@ Public Module mdlMain
         Application.Run(New frmMain)
 
     End Sub
+
+    ''' <summary>
+    ''' Attaches the database named in startup.xml, swapping in a new .mdf/.ldf that the load-database
+    ''' screen copied into the parent of the program's folder; the splash shows each step.
+    ''' </summary>
+    Private Function AttachDatabase(ByVal objXMLStartup As System.Xml.XmlDocument) As Boolean
+
+        Dim objAttach As New PrireVik.Database.Attach_DB.clsAttachDB
+        Dim strNewFolder As String = IO.Path.GetDirectoryName(Application.StartupPath)
+        Dim frmSplash As New Form
+        Dim lblActivity As New Label
+
+        frmSplash.Text = mstrTitle
+        frmSplash.Size = New Size(400, 100)
+        frmSplash.StartPosition = FormStartPosition.CenterScreen
+        lblActivity.Dock = DockStyle.Fill
+        frmSplash.Controls.Add(lblActivity)
+        frmSplash.Show()
+        AddHandler objAttach.CurrentActivity, Sub(strActivity As String)
+                                                  lblActivity.Text = strActivity
+                                                  Application.DoEvents()
+                                              End Sub
+
+        With objAttach
+            .ServerName = objXMLStartup.SelectSingleNode("/splash/database/instance").InnerText
+            .DatabaseUsername = "sa"
+            .DatabasePassword = objXMLStartup.SelectSingleNode("/splash/database/password").InnerText
+            .DatabaseName = objXMLStartup.SelectSingleNode("/splash/database/name").InnerText
+            .MDFFilename = objXMLStartup.SelectSingleNode("/splash/database/mdf").InnerText
+            .LogFile = objXMLStartup.SelectSingleNode("/splash/database/log").InnerText
+            .NewMdf = IO.Path.Combine(strNewFolder, .MDFFilename)
+            .NewLdf = IO.Path.Combine(strNewFolder, .LogFile)
+        End With
+
+        AttachDatabase = objAttach.InitialiseDatabase()
+        frmSplash.Close()
+        If Not AttachDatabase Then
+            MessageBox.Show(objAttach.ErrorMessage, mstrTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End If
+
+    End Function
 
 End Module

@@ -335,8 +335,8 @@ static class Engine
                 if (victim == null) throw new SqlErr(6106, 16, $"Process ID {spid} is not an active process ID.");
                 victim.Kill();
                 break;
-            case "BACKUP": Backup(s, st); break;
-            case "RESTORE": Restore(s, st); break;
+            case "BACKUP": Backup(s, Vars(st, cx)); break;
+            case "RESTORE": Restore(s, Vars(st, cx)); break;
             case "EXEC": case "EXECUTE": Exec(s, st, cx); break;
             case "BEGIN": s.Begin(); break;
             case "COMMIT": s.Commit(); break;
@@ -347,6 +347,13 @@ static class Engine
                 cx.Returned = true;
                 break;
         }
+    }
+
+    /// <summary>BACKUP/RESTORE take variables for the database name and the device, bound from the parameters.</summary>
+    static string Vars(string st, Ctx cx)
+    {
+        st = Regex.Replace(st, @"(DATABASE\s+)@(\w+)", m => m.Groups[1].Value + "[" + cx.P.GetValueOrDefault(m.Groups[2].Value) + "]", I);
+        return Regex.Replace(st, @"(DISK\s*=\s*)@(\w+)", m => m.Groups[1].Value + "'" + Convert.ToString(cx.P.GetValueOrDefault(m.Groups[2].Value)).Replace("'", "''") + "'", I);
     }
 
     static void Backup(Session s, string st)
