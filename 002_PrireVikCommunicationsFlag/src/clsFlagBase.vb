@@ -23,6 +23,8 @@ Public Class clsFlagBase
         block64Bytes = 64
         block128Bytes = 128
         block256Bytes = 256
+        Block16 = block16Bytes
+        Block32 = block32Bytes
     End Enum
 
     Public Enum ReadWriteType
@@ -32,6 +34,9 @@ Public Class clsFlagBase
         FormattedExecute
         IDEPReadWrite
         UnformattedWithText
+        Formatted = FormattedCommand
+        Execute = FormattedExecute
+        FormattedWithAck = DLMSPDU
     End Enum
 
     ''' <summary>
@@ -50,6 +55,7 @@ Public Class clsFlagBase
         baud38400 = 8
         baud57600 = 9
         baudAutomatic = 10
+        BaudSwitching = baudAutomatic
     End Enum
 
     ''' <summary>
@@ -902,7 +908,7 @@ ByVal enuWriteType As ReadWriteType, _
                     End If
 
                     Application.DoEvents()
-                Loop While ((((Now.Subtract(dtNowTicks).Seconds * 1000) + Now.Subtract(dtNowTicks).Milliseconds) < TimeOutSeconds * 1000) Or m_msc.BytesToRead <> 0)
+                Loop While ((Now.Subtract(dtNowTicks).TotalSeconds < TimeOutSeconds) Or m_msc.BytesToRead <> 0)
                 ' A reply that is exactly the echoed request counts as no reply.
                 If data = m_strLastSend Then
                     data = ""

@@ -231,7 +231,7 @@ Public Class clsCommunications
                 ' aborted due to different meter.
                 mobjFlag.SignOff()
 
-                mstrErrorDescription = mobjFlag.ErrorObj.Description
+                mstrErrorDescription = Data.Meter.CurrentError
 
                 Return False
             End If

@@ -33,7 +33,11 @@ namespace PrireVik.MUT.User
 			Omnipotance_al = 99,
 			Level3_al = 3,
 			Level2_al = 2,
-			Level1_al = 1
+			Level1_al = 1,
+			SuperUser_AL = Omnipotance_al,
+			MeterTech_AL = Level3_al,
+			Operator_R_W = Level2_al,
+			Anonymous = Level1_al
 		}
 		#region " Read/Write Methods "
 
@@ -60,12 +64,11 @@ namespace PrireVik.MUT.User
 			{
 				objEncDecrypt = new General.Encrypt_Decrypt.clsEncDec();
 
-				//open xml file with users
-				System.Xml.XmlReaderSettings objReaderSettings = new System.Xml.XmlReaderSettings();
-				objReaderSettings.DtdProcessing = System.Xml.DtdProcessing.Prohibit;
-				objReaderSettings.XmlResolver = null;
-				using (System.Xml.XmlReader objReader = System.Xml.XmlReader.Create(strFilePath, objReaderSettings))
+				//open xml file with users (an XmlTextReader keeps the control characters and CRs of encrypted passwords)
+				using (System.Xml.XmlTextReader objReader = new System.Xml.XmlTextReader(strFilePath))
 				{
+					objReader.DtdProcessing = System.Xml.DtdProcessing.Prohibit;
+					objReader.XmlResolver = null;
 					objDsUserFile.ReadXml(objReader);
 				}
 				objDtUserFile = objDsUserFile.Tables[0];

@@ -208,7 +208,7 @@ Public Class ucManageUsers
                 path = .FileName
             End With
 
-            If My.Computer.FileSystem.DirectoryExists(path.Substring(0, path.LastIndexOf("\"))) Then
+            If My.Computer.FileSystem.DirectoryExists(System.IO.Path.GetDirectoryName(path)) Then
                 If pobjData.User.WriteUsersFile(path) Then
                     msg = ConfigDisplayText("ucManageUsers", _
                                               pstrCulture, _
@@ -480,7 +480,7 @@ Public Class ucManageUsers
             mblnSaving = True
             If menEnableMode = enEnableModes.ModifiedOK_em Then
 
-                intRow = Me.grdUsers.CurrentRow.Index
+                If Not Me.grdUsers.CurrentRow Is Nothing Then intRow = Me.grdUsers.CurrentRow.Index
 
                 intUserLevel = Me.cmbLevel.SelectedIndex + 1
 

@@ -25,10 +25,10 @@ Public Class ucUserOptions
             RaiseShowMessage(ConfigDisplayText("ucUserOptions", pstrCulture, "msgusersettingssaved", "User Options Saved"))
             ' Dirty is cleared only on a successful save, so a failure still prompts on close.
             Dirty = False
+            MyBase.SaveButton()
         Else
             RaiseShowMessage(ConfigDisplayText("ucUserOptions", pstrCulture, "msgusersettingssavederror", "Failed To Save User Options Saved"))
         End If
-        MyBase.SaveButton()
     End Sub
     Protected Overrides Sub CloseButton()
         Select Case dirty
@@ -80,9 +80,11 @@ Public Class ucUserOptions
     ''' </summary>
     Private Sub loadControls()
         'Remove "Infotips" & "Balloon" choices for the momment
-        Dim tp1 As TabPage = tcMain.TabPages(0)
-        Dim tp2 As TabPage = tcMain.TabPages(1)
-        ' Removes whatever page is currently first. On the first call this is tabGeneral.
+        Dim tp1 As TabPage = tabGeneral
+        Dim tp2 As TabPage = tabComms
+        ' Removes tabGeneral (already gone on a later call, e.g. Revert). tabComms is selected first,
+        ' so the page left is shown.
+        tcMain.SelectedTab = tp2
         tcMain.TabPages.Remove(tp1)
 
         tp1 = Nothing
@@ -100,9 +102,6 @@ Public Class ucUserOptions
             chkInfotips.Visible = False
             optBalloon.Visible = False
             optBalloon.Enabled = False
-            chkAlwaysOnTop.Checked = True
-            chkUseTopLeft.Checked = True
-            chkStickyPosition.Checked = False
 
             If pobjData.User.OptionsFetched = True Then
                 '# General

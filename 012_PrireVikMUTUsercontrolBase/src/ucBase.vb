@@ -216,9 +216,6 @@ Public Class ucBase
 
     Private Sub saveButtonClickSave(ByVal sender As Object, ByVal e As System.EventArgs) Handles tsbSave.Click
         SaveButton()
-        ' The field is cleared here as well, so the flag drops even when an override of SaveButton
-        ' never reaches the base version.
-        mblnDirty = False
     End Sub
 
     Private Sub tsbPrint_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsbPrint.Click
@@ -1827,10 +1824,9 @@ Public Class ucBase
         Me.BorderStyle = BorderStyle.FixedSingle
 
 
-        ' This relies on a two-character Environment.NewLine, as on Windows: slot 0 holds CR and
-        ' slot 1 holds LF. With a single-character newline, Substring(1, 1) would throw.
-        pastrSeparator(0) = CRLF.Substring(0, 1) 'Adds support for both CRLF & CR line breaks. 
-        pastrSeparator(1) = CRLF.Substring(1, 1)
+        ' Slot 0 holds CR and slot 1 holds LF, whatever Environment.NewLine is.
+        pastrSeparator(0) = vbCr 'Adds support for both CRLF & CR line breaks. 
+        pastrSeparator(1) = vbLf
 
     End Sub
 

@@ -32,7 +32,7 @@ Public Class ucLoadDatabase
         ' Load stays disabled until a file with the configured name has been picked.
         btnLoad.Enabled = False
 
-        dlgOpenDBFile.InitialDirectory = My.Computer.FileSystem.Drives(0).RootDirectory.FullName
+        dlgOpenDBFile.InitialDirectory = Path.GetPathRoot(My.Application.Info.DirectoryPath)
         dlgOpenDBFile.Filter = "mdf files (*.mdf)|*.mdf"
         ' The dialog opens with the configured MDF name already filled in.
         dlgOpenDBFile.FileName = mstrMDFFileName
@@ -42,7 +42,7 @@ Public Class ucLoadDatabase
         mstrAppPath = My.Application.Info.DirectoryPath()
         ' Files are copied to the parent of the executable's folder, not the folder itself; for
         ' example "C:\Tool\bin" becomes "C:\Tool".
-        mstrAppPath = mstrAppPath.Substring(0, mstrAppPath.LastIndexOf("\"))
+        mstrAppPath = Path.GetDirectoryName(mstrAppPath)
 
         Me.Cursor = Cursors.Default
 
@@ -136,12 +136,12 @@ Public Class ucLoadDatabase
             If File.Exists(txtFilePathName.Text) Then
                 ' The log file is expected beside the selected MDF under its configured name. Both
                 ' copies overwrite existing files and always take the configured names.
-                If File.Exists(mstrPath & "\" & mstrLDFFileName) Then
+                If File.Exists(Path.Combine(mstrPath, mstrLDFFileName)) Then
                     'Copy database
-                    File.Copy(txtFilePathName.Text, mstrAppPath & "\" & mstrMDFFileName, True)
+                    File.Copy(txtFilePathName.Text, Path.Combine(mstrAppPath, mstrMDFFileName), True)
                     'Copy log file
-                    File.Copy(mstrPath & "\" & mstrLDFFileName, _
-                                mstrAppPath & "\" & mstrLDFFileName, True)
+                    File.Copy(Path.Combine(mstrPath, mstrLDFFileName), _
+                                Path.Combine(mstrAppPath, mstrLDFFileName), True)
                 Else
                     'Raise error message
                     RaiseShowMessage(ConfigDisplayText("ucLoadDatabase", pstrCulture, "msgnoldf", "Failed to Locate the LDF Log File. Please Ensure the MDF and LDF Files Are Located In the Same Directory"))
@@ -170,8 +170,8 @@ Public Class ucLoadDatabase
             txtFilePathName.Text = dlgOpenDBFile.FileName
 
             'Track path and file for copy
-            mstrPath = txtFilePathName.Text.Substring(0, txtFilePathName.Text.LastIndexOf("\"))
-            mstrFile = txtFilePathName.Text.Substring(txtFilePathName.Text.LastIndexOf("\") + 1)
+            mstrPath = Path.GetDirectoryName(txtFilePathName.Text)
+            mstrFile = Path.GetFileName(txtFilePathName.Text)
 
             ' Load is enabled only when the selected name matches the configured MDF name, so the
             ' copied database keeps the name the startup file expects.

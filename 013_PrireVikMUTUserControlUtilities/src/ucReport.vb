@@ -67,7 +67,7 @@ Public Class ucReport
     ''' </summary>
     Protected Overrides Sub PrintButton()
 
-        Dim dlgPrint As New PrintDialog()
+        Dim dlgPrint As New PrintDialog With {.PrinterSettings = New System.Drawing.Printing.PrinterSettings}
         pmsgResult = dlgPrint.ShowDialog
 
         If pmsgResult = Windows.Forms.DialogResult.OK Then
@@ -248,7 +248,7 @@ Public Class ucReport
                                                             ' become (F), and (QII) and (QIII) become (R).
                                                             ' Example: "X (QI)" and "X (QIV)" both become "X
                                                             ' (F)", so the second one is not written.
-                                                            If mstrChInfo.IndexOf(strAttributeFilter.Replace("(QI)", "(F)").Replace("(QII)", "(R)").Replace("(QIV)", "(F)").Replace("(QIII)", "(R)").Trim() & ": " & objAttribute.Value) <= 0 Then
+                                                            If mstrChInfo.IndexOf(strAttributeFilter.Replace("(QI)", "(F)").Replace("(QII)", "(R)").Replace("(QIV)", "(F)").Replace("(QIII)", "(R)").Trim() & ": " & objAttribute.Value) < 0 Then
 
                                                                 mstrChInfo = mstrChInfo & strAttributeFilter.Replace("(QI)", "(F)").Replace("(QII)", "(R)").Replace("(QIV)", "(F)").Replace("(QIII)", "(R)").Trim() & ": " & objAttribute.Value & CRLF
 
@@ -274,7 +274,7 @@ Public Class ucReport
                                                         strAttributeFilter = ConfigDisplayText("attItems", pobjData.Culture, CType(objAttribute.AttributeID, String), objAttribute.AliasName)
 
                                                         If Not blnReactiveEnabled Then
-                                                            If mstrChInfo.IndexOf(strAttributeFilter.Replace("(QI)", "(F)").Replace("(QII)", "(R)").Replace("(QIV)", "(F)").Replace("(QIII)", "(R)").Trim() & ": " & objAttribute.Value) <= 0 Then
+                                                            If mstrChInfo.IndexOf(strAttributeFilter.Replace("(QI)", "(F)").Replace("(QII)", "(R)").Replace("(QIV)", "(F)").Replace("(QIII)", "(R)").Trim() & ": " & objAttribute.Value) < 0 Then
 
                                                                 mstrChInfo = mstrChInfo & strAttributeFilter.Replace("(QI)", "(F)").Replace("(QII)", "(R)").Replace("(QIV)", "(F)").Replace("(QIII)", "(R)").Trim() & ": " & objAttribute.Value & CRLF
 
@@ -677,7 +677,7 @@ Public Class ucReport
                 ' Text is inserted unescaped, so a backslash, { or } in an item or value is read
                 ' as RTF syntax.
                 mstrBuffer = mstrBuffer & strTab & strElement
-                mstrPrint = mstrPrint & TAB & strElement
+                mstrPrint = mstrPrint & If(blnIndent, TAB, "") & strElement
 
 
                 If strElements.GetUpperBound(0) > 0 Then
