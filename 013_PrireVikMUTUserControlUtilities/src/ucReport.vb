@@ -111,6 +111,7 @@ Public Class ucReport
                 saveReport(strFilename)
 
                 MyBase.SaveButton()
+                Dirty = True ' the base clears it; the report stays saveable, in either view
 
             End If
         Catch ex As Exception
