@@ -30,9 +30,18 @@ Public Class frmMain
             Me.Location = New Point(mobjData.User.FormValues.MainLeft, mobjData.User.FormValues.MainTop)
         End If
 
+        Dim dsLanguage As DataSet = mobjData.User.FetchUserLanguage()
+        If dsLanguage IsNot Nothing AndAlso dsLanguage.Tables(0).Rows.Count > 0 Then mobjData.Culture = dsLanguage.Tables(0).Rows(0)("Locale").ToString
+        mobjCommunications.Data = mobjData
+
         mnuMain.Items.Add(New ToolStripMenuItem("&File", Nothing, mnuOpen, mnuSave, New ToolStripSeparator, mnuExit))
+        mnuMain.Items.Add(New ToolStripMenuItem("&Meter", Nothing, mnuInterrogate, mnuConfigure, mnuCompare, mnuBillingReadOut))
+        mnuMain.Items.Add(New ToolStripMenuItem("&Tools", Nothing, mnuManageUsers, mnuUserOptions, mnuReport, mnuLoadDatabase))
         stsMain.Items.Add(lblStatus)
+        stsMain.Items.Add(prgMeter)
         lblStatus.Text = mobjData.User.UserName
+        pnlScreen.Dock = DockStyle.Fill
+        Me.Controls.Add(pnlScreen)
         Me.Controls.Add(mnuMain)
         Me.Controls.Add(stsMain)
         Me.MainMenuStrip = mnuMain
@@ -105,16 +114,10 @@ Public Class frmMain
     Private WithEvents mnuBillingReadOut As New ToolStripMenuItem("&Billing Read-Out")
     Private prgMeter As New ToolStripProgressBar
 
-    Private Sub frmMain_MeterLoad(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        Me.MainMenuStrip.Items.Add(New ToolStripMenuItem("&Meter", Nothing, mnuInterrogate, mnuConfigure, mnuCompare, mnuBillingReadOut))
-        lblStatus.Owner.Items.Add(prgMeter)
-    End Sub
-
     ''' <summary>
     ''' Shows the job's progress in the status bar, and its error when it fails.
     ''' </summary>
     Private Function RunMeterJob(ByVal strJob As String, ByVal objJob As Func(Of Boolean)) As Boolean
-        mobjCommunications.Data = mobjData
         mobjCommunications.CommPort = mobjData.User.UserOptions.CommPort
         mobjCommunications.SignOnDelay = mobjData.User.UserOptions.SignOnDelay
         lblStatus.Text = strJob & "..."
@@ -135,10 +138,17 @@ Public Class frmMain
         prgMeter.Value = (prgMeter.Value + 1) Mod (prgMeter.Maximum + 1)
     End Sub
 
-    Private Sub mnuInterrogate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuInterrogate.Click
+    ''' <summary>
+    ''' Reads the meter afresh into the program's clsData.
+    ''' </summary>
+    Private Function Interrogate() As Boolean
         mobjData.ConfigMode = False
         mobjData.Categories = New clsCategories
-        RunMeterJob("Interrogate", Function() mobjCommunications.InterrogateMeter())
+        Return RunMeterJob("Interrogate", Function() mobjCommunications.InterrogateMeter())
+    End Function
+
+    Private Sub mnuInterrogate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuInterrogate.Click
+        Interrogate()
     End Sub
 
     Private Sub mnuConfigure_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuConfigure.Click
@@ -170,22 +180,11 @@ Public Class frmMain
 
     ' The Tools menu opens the screens (built on 012 ucBase) in the window's panel, one at a time,
     ' through ShowScreen, in the user's language.
-    Private mnuTools As New ToolStripMenuItem("&Tools")
     Private WithEvents mnuManageUsers As New ToolStripMenuItem("Manage &Users")
     Private WithEvents mnuUserOptions As New ToolStripMenuItem("User &Options")
     Private WithEvents mnuReport As New ToolStripMenuItem("&Report")
     Private WithEvents mnuLoadDatabase As New ToolStripMenuItem("&Load Database")
     Private pnlScreen As New Panel
-
-    Private Sub frmMain_ToolsLoad(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        Dim dsLanguage As DataSet = mobjData.User.FetchUserLanguage()
-        If dsLanguage IsNot Nothing AndAlso dsLanguage.Tables(0).Rows.Count > 0 Then mobjData.Culture = dsLanguage.Tables(0).Rows(0)("Locale").ToString
-        mnuTools.DropDownItems.AddRange(New ToolStripItem() {mnuManageUsers, mnuUserOptions, mnuReport, mnuLoadDatabase})
-        Me.MainMenuStrip.Items.Add(mnuTools)
-        pnlScreen.Dock = DockStyle.Fill
-        Me.Controls.Add(pnlScreen)
-        pnlScreen.BringToFront()
-    End Sub
 
     Private Sub mnuManageUsers_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuManageUsers.Click
         ShowScreen(New Usercontrol_Users.ucManageUsers)
@@ -209,7 +208,6 @@ Public Class frmMain
     ''' </summary>
     Public Sub ShowScreen(ByVal ucScreen As Usercontrol_Base.ucBase)
         pnlScreen.Controls.Clear()
-        mobjCommunications.Data = mobjData
         ucScreen.Data = mobjData
         ucScreen.Comms = mobjCommunications
         ucScreen.Culture = mobjData.Culture
@@ -250,13 +248,11 @@ Public Class frmMain
     ''' A screen's full download, and its recall, interrogates the meter as the Meter menu does.
     ''' </summary>
     Private Sub Screen_FullDownload(ByRef blnValid As Boolean)
-        mobjData.ConfigMode = False
-        mobjData.Categories = New clsCategories
-        blnValid = RunMeterJob("Interrogate", Function() mobjCommunications.InterrogateMeter())
+        blnValid = Interrogate()
     End Sub
 
     Private Sub Screen_RecallClick()
-        Screen_FullDownload(False)
+        Interrogate()
     End Sub
 
 #End Region
