@@ -506,9 +506,10 @@ Public Class clsMeterInformation
                 If Not blnRetrieveSignOnOnly Then
                     With dtResults2.Tables(0)
                         mcolConfigAttributes.Clear()
+                        mstrSoftwareDescription = ""
                         For Each oRow In .Rows
-                            ' The description is appended to and never reset here. Each software
-                            ' row's description also becomes one config attribute, in row order.
+                            ' Each software row's description is one line of the description and
+                            ' one config attribute, in row order.
                             If mstrSoftwareDescription = "" Then
                                 mstrSoftwareDescription = oRow("S/W Description").ToString()
                             Else

@@ -488,7 +488,7 @@ Public Class clsFile
             'Can have duplicate Sign On's across meter families so we need the RLC
             objData.Meter.MeterRawSignon() = strRawSignon
 
-            If objData.Meter.RefreshMeterInfo(strRawSignon, strHWBytes, strSWBytes, False) And _
+            If objData.Meter.RefreshMeterInfo(strLGSignon, strHWBytes, strSWBytes, False) And _
                 objData.Categories.RefreshAttributes(objData.Meter.ConfigAttributes) And _
                 objData.Categories.RefreshMiscAttributes() Then
 

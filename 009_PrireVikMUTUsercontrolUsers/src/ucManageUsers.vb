@@ -30,11 +30,11 @@ Public Class ucManageUsers
 
         ConfigPageDisplayText(Me, pstrCulture)
 
-        updateUsersGrid()
-
         updateLevelsCombo()
 
         updateAccessLevelsCombo()
+
+        updateUsersGrid()
 
         enableControls()
 

@@ -1184,6 +1184,7 @@ namespace PrireVik.Database.SQL_DB_Connector
                 if (Error == null)
                 {
                     objCommandSQL = new SqlCommand(strSQLCommand, m_objConnection);
+                    objCommandSQL.Transaction = m_objTransaction;
                     RowsAffected = objCommandSQL.ExecuteNonQuery();
                 }
             }
@@ -1223,6 +1224,7 @@ namespace PrireVik.Database.SQL_DB_Connector
                 if (Error == null)
                 {
                     objDataAdapter = new SqlDataAdapter(strSQLCommand, m_objConnection);
+                    objDataAdapter.SelectCommand.Transaction = m_objTransaction;
                     // dsResults is not created here, so it must be a non-null DataSet; a null one
                     // makes Fill throw, and the exception is returned.
                     objDataAdapter.Fill(dsResults);
@@ -1264,6 +1266,7 @@ namespace PrireVik.Database.SQL_DB_Connector
                 if (Error == null)
                 {
                     objCommandSQL = new SqlCommand(strSQLCommand, m_objConnection);
+                    objCommandSQL.Transaction = m_objTransaction;
                     // The connection is left open for the returned reader even when
                     // RemainConnected is false, and the caller must close it.
                     objDataReader = objCommandSQL.ExecuteReader();

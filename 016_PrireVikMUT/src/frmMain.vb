@@ -60,6 +60,7 @@ Public Class frmMain
             mobjData.Categories = New clsCategories
             If objFile.OpenFile(dlgOpen.FileName, mobjData) Then
                 lblStatus.Text = dlgOpen.FileName & ": " & mobjData.Meter.Description
+                TranslateCategories()
             Else
                 lblStatus.Text = objFile.ErrorDescription
             End If
@@ -144,8 +145,20 @@ Public Class frmMain
     Private Function Interrogate() As Boolean
         mobjData.ConfigMode = False
         mobjData.Categories = New clsCategories
-        Return RunMeterJob("Interrogate", Function() mobjCommunications.InterrogateMeter())
+        Interrogate = RunMeterJob("Interrogate", Function() mobjCommunications.InterrogateMeter())
+        If Interrogate Then TranslateCategories()
     End Function
+
+    ''' <summary>
+    ''' Gives the loaded meter's categories their names in the user's language.
+    ''' </summary>
+    Private Sub TranslateCategories()
+        Try
+            mobjData.Categories.FetchCategoryTranslations()
+        Catch ex As Exception
+            lblStatus.Text = ex.Message
+        End Try
+    End Sub
 
     Private Sub mnuInterrogate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuInterrogate.Click
         Interrogate()

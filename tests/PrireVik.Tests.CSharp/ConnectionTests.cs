@@ -236,6 +236,22 @@ GO
         }
 
         [Fact]
+        public void RollbackTransactionUndoesADirectSqlInsertThatTheTransactionSees()
+        {
+            var c = NewConnection();
+            c.RemainConnected = true;
+            Assert.Null(c.CreateConnection());
+            Assert.Null(c.BeginTransaction());
+            Assert.Null(c.RunDirectSQL("INSERT INTO Log VALUES ('direct undone', 1)"));
+            var ds = new DataSet();
+            Assert.Null(c.RunDirectSQL("SELECT N FROM Log WHERE Who = 'direct undone'", ref ds));
+            Assert.Equal(new[] { "1" }, Column(ds.Tables[0], "N"));
+            c.RollbackTransaction();
+            c.CloseConnection();
+            Assert.Equal(0, Count("Who = 'direct undone'"));
+        }
+
+        [Fact]
         public void DatabaseRoleCommandRunsAfterOpeningAndItsFailureIsReturned()
         {
             var c = new clsConnection(s, s, Db, "sa", Pwd, "INSERT INTO Log VALUES ('role', 1)");

@@ -125,6 +125,23 @@ Public Class CommunicationsTests
         objComms.Flag.SignOff()
     End Sub
 
+    ''' <summary>
+    ''' A file saved after Interrogate, opened in a new run of the program (new clsData and
+    ''' clsCategories), is compared against the meter it came from.
+    ''' </summary>
+    <Fact>
+    Public Sub CompareAcceptsTheMeterAnOpenedFileCameFrom()
+        Dim strPath = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".muc")
+        Dim objFile As New PrireVik.MUT.File_Services.clsFile
+        Assert.True(objFile.SaveFile(strPath, InterrogatedCommunications().Data), objFile.ErrorDescription)
+        Dim objComms = NewCommunications("admin")
+        objComms.Data.Categories = New clsCategories
+        Assert.True(objFile.OpenFile(strPath, objComms.Data), objFile.ErrorDescription)
+        IO.File.Delete(strPath)
+        Assert.True(objComms.Compare(), objComms.ErrorDescription)
+        objComms.Flag.SignOff()
+    End Sub
+
     <Fact>
     Public Sub CompareRefusesAMeterWithOtherHWBytes()
         Dim objComms = InterrogatedCommunications()

@@ -32,6 +32,16 @@ Public Class ManageUsersTests
     End Sub
 
     <Fact>
+    Public Sub TheFirstRowsLevelsShowInTheBoxesOnOpening()
+        Dim ucScreen As New ucManageUsers
+        Using frmHost = Host(LogOn(mobjFixture, "admin", "admin"), ucScreen)
+            Dim grdUsers = Find(Of DataGridView)(ucScreen, "grdUsers")
+            Assert.Equal({grdUsers.Rows(0).Cells("levelname").Value, grdUsers.Rows(0).Cells("MeterAccessDesc").Value},
+                         {Find(Of ComboBox)(ucScreen, "cmbLevel").Text, Find(Of ComboBox)(ucScreen, "cmbAccessLevel").Text})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ANewUserIsSavedAndCanLogOn()
         Dim objData = LogOn(mobjFixture, "admin", "admin")
         Dim ucScreen As New ucManageUsers

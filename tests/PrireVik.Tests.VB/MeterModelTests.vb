@@ -130,6 +130,7 @@ Public Class MeterModelTests
         Assert.True(LoadMeter(objData, "0541", "0001"), objData.CurrentError)
 
         Assert.Equal(8, objData.Categories.Count)
+        Assert.Equal("", objData.Meter.SoftwareDescription)
         Assert.Equal("Disabled", objData.Categories("Config Options").Attributes("kVArh").Value)
         Assert.Equal(15, objData.MiscAttributes.Count)
         Assert.Same(objData.Categories("Miscellaneous").Attributes, objData.MiscAttributes)

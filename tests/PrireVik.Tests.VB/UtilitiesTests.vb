@@ -91,6 +91,32 @@ Public Class UtilitiesTests
         Assert.Contains(vbTab & "DST End Month: 10", strText)
     End Sub
 
+    ''' <summary>
+    ''' The operator's language is de-DE: Meter > Interrogate in the main window, then Tools > Report.
+    ''' </summary>
+    <Fact>
+    Public Sub ReportHeadingsAreInTheUsersLanguageAfterInterrogate()
+        Using objMeter As New MeterFixture
+            Dim objData = LogOn(mobjFixture, "operator", "operator")
+            objData.User.UserOptions.CommPort = objMeter.Port
+            MUT.mdlMain.mobjData = objData
+            mfrmHost = New MUT.frmMain
+            mfrmHost.Show()
+            Dim fnAnswered = AnswerMessageBox("OK")
+            ClickMenu("Meter", "Interrogate")
+            Assert.False(fnAnswered())
+            ClickMenu("Tools", "Report")
+        End Using
+
+        Dim strText = Find(Of RichTextBox)(mfrmHost, "rtfReport").Text
+        Assert.Contains(vbLf & "Maximalleistung" & vbLf & vbTab, strText)
+    End Sub
+
+    Private Sub ClickMenu(ByVal strMenu As String, ByVal strItem As String)
+        Dim mnuMenu = mfrmHost.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text.Replace("&", "") = strMenu)
+        mnuMenu.DropDownItems.Cast(Of ToolStripItem).First(Function(m) m.Text.Replace("&", "") = strItem).PerformClick()
+    End Sub
+
     <Fact>
     Public Sub SaveWritesAnRtfFileThatOpensWithTheSameText()
         Dim ucScreen = Report()
