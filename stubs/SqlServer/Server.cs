@@ -94,6 +94,8 @@ static class Srv
         {
             if (noSelf && self.Cur == db)
                 throw new SqlErr(3102, 16, $"{what} cannot process database '{db.Name}' because it is in use by this session. It is recommended that the master database be used when performing this operation.");
+            // A closed connection's session ends on its own thread: give such sessions about a second to go.
+            for (int i = 0; i < 20 && Sessions.Values.Any(s => s != self && s.Cur == db); i++) Monitor.Wait(Lock, 50);
             if (Sessions.Values.Any(s => s != self && s.Cur == db))
                 throw what == "RESTORE" ? new SqlErr(3101, 16, "Exclusive access could not be obtained because the database is in use.")
                                         : new SqlErr(3703, 16, $"Cannot detach the database '{db.Name}' because it is currently in use.");

@@ -3,6 +3,9 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 
+' Mono's Windows Forms takes one UI thread, and clsFlagBase pumps Application.DoEvents: run the tests one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Starts the SQL Server stand-in (stubs/SqlServer) on a free local port with a fresh data folder,
 ''' builds MU_NET.mdf from database/MU_NET.sql and attaches it. One server for all tests of the
