@@ -224,7 +224,8 @@ namespace PrireVik.Database.SMOAttach
 						if(!System.IO.Directory.Exists(AppDirPath + @"\BACKUP\"))
 							System.IO.Directory.CreateDirectory(AppDirPath + @"\BACKUP\");
 
-						File.Copy(strFileName,AppDirPath + @"\BACKUP\" + strFilePathAndName);
+						strAbsoluteDestFile=AppDirPath + @"\BACKUP\" + strFilePathAndName;
+						File.Copy(strFileName,strAbsoluteDestFile);
 					}
 
 					return File.Exists(strAbsoluteDestFile);
@@ -284,8 +285,7 @@ namespace PrireVik.Database.SMOAttach
 			else
 			{
 				strFilePathAndName = strDirName + @"\DATA\" + strFileName;
-				BackupFile(strFilePathAndName);
-				return DeleteFile(strFilePathAndName);
+				return BackupFile(strFilePathAndName) && DeleteFile(strFilePathAndName);
 			}
 		}
 
@@ -301,18 +301,7 @@ namespace PrireVik.Database.SMOAttach
 			{
 				try
 				{
-					string strAbsoluteFileName;
-
-					if(MoveDataFile)
-					{
-						strAbsoluteFileName=AbsoluteFileNameOfSqlServerMdf();
-					}
-					else
-					{
-						// Only a path ending in \MU_NET.MDF in this exact case is redirected into
-						// DATA.
-						strAbsoluteFileName=this.mstrPathToApplicationsMdf.Replace(@"\MU_NET.MDF",@"\DATA\MU_NET.MDF");
-					}
+					string strAbsoluteFileName=AbsoluteFileNameOfSqlServerMdf();
 					
 					File.Move(this.mstrPathToApplicationsMdf, strAbsoluteFileName);
 					

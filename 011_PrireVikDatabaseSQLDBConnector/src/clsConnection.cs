@@ -254,8 +254,9 @@ namespace PrireVik.Database.SQL_DB_Connector
                 if (m_intCommandTimeout == 0)
                     m_intCommandTimeout = 30;
 
-                // This overload sets no connection timeout, so it stays 0 unless changed before
-                // CreateConnection.
+                if (m_intConnectionTimeout == 0)
+                    m_intConnectionTimeout = 30;
+
                 m_objConnection = new SqlConnection();
             }
             catch (Exception ex)
@@ -635,8 +636,10 @@ namespace PrireVik.Database.SQL_DB_Connector
             System.Diagnostics.Trace.WriteLine("public Exception CreateConnection()", "Enter");
             SqlCommand tmpCommand = null;
 
-            // The previous SqlConnection is dropped without being closed, so every call here or
-            // through CheckConnection creates a fresh connection object.
+            // The previous SqlConnection is closed and dropped, so every call here or through
+            // CheckConnection creates a fresh connection object.
+            if (m_objConnection != null)
+                m_objConnection.Close();
             m_objConnection = null;
 
             try
@@ -645,7 +648,7 @@ namespace PrireVik.Database.SQL_DB_Connector
 
                 if (string.IsNullOrEmpty(ConnectionString))
                 {
-                    m_objConnection.ConnectionString = "Data source=" + m_strDatasourceName + ";" + "Server=" + m_strServerName + ";" + "Database=" + m_strDatabaseName + ";" + "User ID=" + m_strUsername + ";" + "Password=" + m_strPassword + ";" + "Connection Timeout=" + m_intConnectionTimeout.ToString() + ";" + "Trusted_Connection=" + m_blnWindowsAuthentication.ToString() + ";" + "Pooling=" + m_blnConnectionPooling.ToString();
+                    m_objConnection.ConnectionString = new SqlConnectionStringBuilder { { "Data source", m_strDatasourceName }, { "Server", m_strServerName }, { "Database", m_strDatabaseName }, { "User ID", m_strUsername }, { "Password", m_strPassword }, { "Connection Timeout", m_intConnectionTimeout }, { "Trusted_Connection", m_blnWindowsAuthentication }, { "Pooling", m_blnConnectionPooling } }.ConnectionString;
                 }
                 else
                 {
@@ -656,10 +659,9 @@ namespace PrireVik.Database.SQL_DB_Connector
                 //Open connection
                 m_objConnection.Open();
 
-                // Any non-null DatabaseRole is executed as a text command right after opening, and
-                // an empty string also enters this branch. Its failure is returned as the error
-                // even though the connection itself is already open.
-                if (m_strDatabaseRole != null)
+                // A non-empty DatabaseRole is executed as a text command right after opening. Its
+                // failure is returned as the error even though the connection itself is already open.
+                if (!string.IsNullOrEmpty(m_strDatabaseRole))
                 {
                     tmpCommand = new SqlCommand(m_strDatabaseRole);
                     tmpCommand.Connection = m_objConnection;
@@ -797,14 +799,12 @@ namespace PrireVik.Database.SQL_DB_Connector
             {
                 m_objCommand = null;
                 objDataAdapter = null;
+                if (m_blnRemainConnected == false)
+                {
+                    CloseConnection();
+                }
                 System.Diagnostics.Trace.WriteLine("Public Exception RunStoredProcedure(string ProcedureName=" + ProcedureName + ",ref DataSet objDataSet=" + objDataSet + ")", "Exit");
                 ProcedureName = null;
-            }
-            // The close happens outside finally, so it is skipped when an exception is returned
-            // from the catch block.
-            if (m_blnRemainConnected == false)
-            {
-                CloseConnection();
             }
             return objError;
         }
@@ -998,7 +998,8 @@ namespace PrireVik.Database.SQL_DB_Connector
                     AddParametersToCommandObject(ref m_objCommand, Parameters);
 
                     //Create and run the COmmand object
-                    DataReader = m_objCommand.ExecuteReader();
+                    // With RemainConnected false, closing the reader closes the connection.
+                    DataReader = m_objCommand.ExecuteReader(m_blnRemainConnected ? CommandBehavior.Default : CommandBehavior.CloseConnection);
 
 
                     //Retrieve the return parameters (outputs)
@@ -1267,9 +1268,9 @@ namespace PrireVik.Database.SQL_DB_Connector
                 {
                     objCommandSQL = new SqlCommand(strSQLCommand, m_objConnection);
                     objCommandSQL.Transaction = m_objTransaction;
-                    // The connection is left open for the returned reader even when
-                    // RemainConnected is false, and the caller must close it.
-                    objDataReader = objCommandSQL.ExecuteReader();
+                    // The connection is left open for the returned reader; when RemainConnected is
+                    // false, closing the reader closes it.
+                    objDataReader = objCommandSQL.ExecuteReader(m_blnRemainConnected ? CommandBehavior.Default : CommandBehavior.CloseConnection);
                 }
             }
             catch (Exception exc)
@@ -1843,9 +1844,9 @@ namespace PrireVik.Database.SQL_DB_Connector
             System.Diagnostics.Trace.WriteLine("private void CreateCommandObject(SqlCOmmand CommandObject=" + CommandObject + ",string ProcedureName=" + ProcedureName + ")", "Enter");
             CommandObject.CommandText = ProcedureName;
             CommandObject.CommandType = CommandType.StoredProcedure;
-            // A CommandTimeout of 0 means no time limit in SqlClient. The four- and five-argument
-            // constructors leave m_intConnectionTimeout at its given value or at 0, and 0 is
-            // written into the connection string as an unlimited connect wait.
+            // A CommandTimeout of 0 means no time limit in SqlClient. The five-argument
+            // constructors leave m_intConnectionTimeout at its given value, and 0 is written
+            // into the connection string as an unlimited connect wait.
             CommandObject.CommandTimeout = m_intCommandTimeout;
             CommandObject.Connection = m_objConnection;
 
@@ -1880,9 +1881,8 @@ namespace PrireVik.Database.SQL_DB_Connector
                 {
                     // The same SqlParameter objects the caller built are attached to this command.
                     // A parameter can belong to only one collection, so reusing the caller's list
-                    // for a second call throws. The exception is only traced in the catch below
-                    // and never reaches the caller, so the procedure runs with whatever parameters
-                    // were added so far.
+                    // for a second call throws. The exception is traced in the catch below and
+                    // passed on, so the Run method returns it and the procedure does not run.
                     CommandObject.Parameters.Add(Parameters[i]);
                 }
                 System.Diagnostics.Trace.WriteLine("private void AddParametersToCommandObject(SqlCommand CommandObject=" + CommandObject + ",ArrayList Parameters=" + Parameters + ")", "Exit");
@@ -1890,6 +1890,7 @@ namespace PrireVik.Database.SQL_DB_Connector
             catch (Exception ex)
             {
                 Trace.WriteLine(ex.Message, "Add Params");
+                throw;
             }
             finally
             {
@@ -1949,18 +1950,18 @@ namespace PrireVik.Database.SQL_DB_Connector
             try
             {
                 // ChangeDatabase on an open connection re-selects the configured database, in case
-                // an earlier command switched it. Its failure is swallowed when the connection is
-                // still open, so a wrong database name goes unreported here.
+                // an earlier command switched it.
                 m_objConnection.ChangeDatabase(m_strDatabaseName);
             }
-            catch
+            catch (Exception ex)
             {
-                // A connection is rebuilt only if ChangeDatabase left it closed; otherwise the
-                // method reports success.
+                // A connection is rebuilt only if ChangeDatabase left it closed; otherwise its
+                // failure, such as a wrong database name, is returned.
                 if (m_objConnection.State != ConnectionState.Open)
                 {
                     return CreateConnection();
                 }
+                return ex;
             }
             System.Diagnostics.Trace.WriteLine("private Exception CheckConnection()", "Exit");
             return null;

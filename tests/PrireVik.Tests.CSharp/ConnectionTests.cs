@@ -109,6 +109,12 @@ GO
         }
 
         [Fact]
+        public void APasswordWithASemicolonReachesTheServerAsAPassword()
+        {
+            Assert.Equal(18456, Number(new clsConnection().CreateConnection(s, Db, "sa", "wrong;pass")));
+        }
+
+        [Fact]
         public void BadLoginComesBackAsTheReturnedException()
         {
             Assert.Equal(18456, Number(new clsConnection().CreateConnection(s, Db, "sa", "wrong")));
@@ -262,6 +268,12 @@ GO
         }
 
         [Fact]
+        public void AnEmptyDatabaseRoleRunsNothing()
+        {
+            Assert.Null(new clsConnection(s, s, Db, "sa", Pwd, "").CreateConnection());
+        }
+
+        [Fact]
         public void RemainConnectedFalseClosesAfterEachCall()
         {
             var c = new clsConnection { ConnectionString = server.ConnectionString(Db) + ";Pooling=false;Application Name=conn_closing" };
@@ -270,6 +282,59 @@ GO
             Assert.Equal(0, Sessions("conn_closing", 0));
             Assert.Null(c.RunDirectSQL("SELECT 1", ref ds));
             Assert.Equal(0, Sessions("conn_closing", 0));
+        }
+
+        [Fact]
+        public void RemainConnectedFalseClosesAfterAFailedFill()
+        {
+            var c = new clsConnection { ConnectionString = server.ConnectionString(Db) + ";Pooling=false;Application Name=conn_failing" };
+            var ds = new DataSet();
+            Assert.Equal(2812, Number(c.RunStoredProcedure("NoSuchProc", ref ds)));
+            Assert.Equal(0, Sessions("conn_failing", 0));
+        }
+
+        [Fact]
+        public void RemainConnectedFalseClosesWithTheReaderOfAProcedureWithParameters()
+        {
+            var c = new clsConnection { ConnectionString = server.ConnectionString(Db) + ";Pooling=false;Application Name=conn_reader" };
+            ArrayList ps = null;
+            c.AddParamToCollection(ref ps, "@Id", SqlDbType.Int, 1);
+            SqlDataReader reader = null;
+            Assert.Null(c.RunStoredProcedure("GetItem", ref ps, ref reader));
+            reader.Close();
+            Assert.Equal(0, Sessions("conn_reader", 0));
+        }
+
+        [Fact]
+        public void CreateConnectionAgainEndsTheOldConnection()
+        {
+            var c = new clsConnection { ConnectionString = server.ConnectionString(Db) + ";Pooling=false;Application Name=conn_again" };
+            Assert.Null(c.CreateConnection());
+            Assert.Null(c.CreateConnection());
+            Assert.Equal(1, Sessions("conn_again", 1));
+            c.CloseConnection();
+        }
+
+        [Fact]
+        public void AWrongDatabaseNameOnAnOpenConnectionIsReturned()
+        {
+            var c = NewConnection();
+            c.RemainConnected = true;
+            Assert.Null(c.CreateConnection());
+            c.DatabaseName = "NoSuchDb";
+            var ds = new DataSet();
+            Assert.NotNull(c.RunStoredProcedure("ListItems", ref ds));
+            c.CloseConnection();
+        }
+
+        [Fact]
+        public void ReusingTheReturnedParameterListIsReturnedAsAnError()
+        {
+            var c = NewConnection();
+            ArrayList ps = null;
+            c.AddParamToCollection(ref ps, "@Who", SqlDbType.VarChar, 20, "reused");
+            Assert.Null(c.RunStoredProcedure("AddLog", ref ps));
+            Assert.IsType<ArgumentException>(c.RunStoredProcedure("AddLog", ref ps));
         }
 
         [Fact]

@@ -99,6 +99,27 @@ namespace PrireVik.Tests
         }
 
         [Fact]
+        public void InitialiseDatabaseWithMoveDataFileFalseMovesAFileOfAnyName()
+        {
+            Directory.CreateDirectory(Path.Combine(appFolder, "DATA"));
+            var attach = NewAttach("smo_named", MakeMdf(Path.Combine(appFolder, "smo_named.mdf"), "named"));
+            attach.MoveDataFile = false;
+            Assert.True(attach.InitialiseDatabase(), attach.LastError?.ToString());
+        }
+
+        [Fact]
+        public void InitialiseDatabaseWithMoveDataFileFalseStopsWhenTheOldFileCannotBeBackedUp()
+        {
+            MakeMdf(Path.Combine(Directory.CreateDirectory(Path.Combine(appFolder, "DATA")).FullName, "MU_NET.MDF"), "old");
+            MakeMdf(Path.Combine(appFolder, "MU_NET.MDF"), "new");
+            File.WriteAllText(Path.Combine(appFolder, "BACKUP"), "");
+            var attach = NewAttach("smo_kept", appFolder + @"\MU_NET.MDF");
+            attach.MoveDataFile = false;
+            Assert.False(attach.InitialiseDatabase());
+            Assert.Equal("Failed to Backup MDF File: DetachedChecks", attach.LastError.Message);
+        }
+
+        [Fact]
         public void UpdateDatabaseRestoresTheBackupAndVerifiesIt()
         {
             var attach = NewAttach("smo_update", MakeMdf(Path.Combine(appFolder, "smo_update.mdf"), "backed up"));
