@@ -301,7 +301,16 @@ namespace PrireVik.Database.SMOAttach
 			{
 				try
 				{
-					string strAbsoluteFileName=AbsoluteFileNameOfSqlServerMdf();
+					string strAbsoluteFileName;
+
+					if(MoveDataFile)
+					{
+						strAbsoluteFileName=AbsoluteFileNameOfSqlServerMdf();
+					}
+					else
+					{
+						strAbsoluteFileName=System.IO.Path.GetDirectoryName(this.mstrPathToApplicationsMdf) + @"\DATA\" + System.IO.Path.GetFileName(this.mstrPathToApplicationsMdf);
+					}
 					
 					File.Move(this.mstrPathToApplicationsMdf, strAbsoluteFileName);
 					
