@@ -411,12 +411,12 @@ Public Class clsCategories
 							' the row's Minor HW Option. For example, hardware ending in "B"
 							' matches option "B".
 							If objMeter.Hardware.ToString.Substring(objMeter.Hardware.Length - 1).Contains(objRow("Minor HW Option").ToString) Then
-								objAttributes.Add(objRow("Attribute").ToString, objRow("Default Value").ToString, objRow("Default FRAM Value").ToString, objRow("Address").ToString, CInt(objRow("Length")), CLng(objRow("Bit Mask")), CLng(objRow("Min Value")), CLng(objRow("Max Value")), CBool(objRow("Read At Sign On")), CInt(objRow("Swap Bytes")), "", True, False, False, CBool(objRow("InvertBitMask")), CBool(objRow("ConfigureData")), CInt(objRow("Attribute ID")))
+								objAttributes.Add(objRow("Attribute").ToString, objRow("Default Value").ToString, objRow("Default FRAM Value").ToString, objRow("Address").ToString, CInt(objRow("Length")), CLng(objRow("Bit Mask")), CLng(objRow("Min Value")), CLng(objRow("Max Value")), CBool(objRow("Read At Sign On")), 0, "", True, False, CBool(objRow("Swap Bytes")), CBool(objRow("InvertBitMask")), CBool(objRow("ConfigureData")), CInt(objRow("Attribute ID")))
 							End If
 						Else
 							' Misc attributes always have an empty alias, show in the tooltip, and
 							' are not config-only.
-							objAttributes.Add(objRow("Attribute").ToString, objRow("Default Value").ToString, objRow("Default FRAM Value").ToString, objRow("Address").ToString, CInt(objRow("Length")), CLng(objRow("Bit Mask")), CLng(objRow("Min Value")), CLng(objRow("Max Value")), CBool(objRow("Read At Sign On")), CInt(objRow("Swap Bytes")), "", True, False, False, CBool(objRow("InvertBitMask")), CBool(objRow("ConfigureData")), CInt(objRow("Attribute ID")))
+							objAttributes.Add(objRow("Attribute").ToString, objRow("Default Value").ToString, objRow("Default FRAM Value").ToString, objRow("Address").ToString, CInt(objRow("Length")), CLng(objRow("Bit Mask")), CLng(objRow("Min Value")), CLng(objRow("Max Value")), CBool(objRow("Read At Sign On")), 0, "", True, False, CBool(objRow("Swap Bytes")), CBool(objRow("InvertBitMask")), CBool(objRow("ConfigureData")), CInt(objRow("Attribute ID")))
 						End If
 					Next objRow
 				End With
@@ -547,7 +547,7 @@ Public Class clsCategories
 	''' non-hex address, throws; the error is logged and the build stops part way.
 	''' </summary>
 	Public Sub BuildAttributeCrossReference()
-		Dim intAddr As Integer
+		Dim intAddr As Integer = -1
 		Dim intCnt As Integer
 		Dim intCnt2 As Integer
 		Dim astrAddress() As String
@@ -595,9 +595,10 @@ Public Class clsCategories
 				For intCnt2 = 0 To astrAttributes.GetUpperBound(0) - 1
 					objAttributes = objItem.Attributes.Item(astrAttributes(intCnt2))
 					strXR = alkup(intCnt)
-					' Removing "B," from "A,B,C," leaves "A,C,", and the trim below gives "A,C". A
-					' single-name run leaves "", which is not trimmed.
-					strXR = Replace(strXR, astrAttributes(intCnt2) & ",", "")
+					' Removing ",B," from ",A,B,C," leaves ",A,C,", so "A,C," once its leading comma
+					' goes, and the trim below gives "A,C". A single-name run leaves "", which is
+					' not trimmed.
+					strXR = Mid(Replace("," & strXR, "," & astrAttributes(intCnt2) & ",", ","), 2)
 					If (strXR.Length > 1) Then strXR = strXR.Substring(0, strXR.Length - 1)
 					objAttributes.Detail.MatchingAttributes = strXR
 					Console.WriteLine("(" & objAttributes.Value & "):" & objAttributes.Name)

@@ -276,7 +276,7 @@ Public Class clsMeterInformation
             If blnCompare = False Then
                 Return mstrCrossReferenceHardware
             Else
-                Return mstrCompareHardware
+                Return mstrCompareCrossReferenceHardware
             End If
         End Get
         Set(ByVal Value As String)

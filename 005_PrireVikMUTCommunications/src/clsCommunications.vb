@@ -1094,13 +1094,14 @@ Public Class clsCommunications
 
 
                     Case strCategory = "display legends"            ' display legends
-                        strSecurityCk = "ALR" & intAccessRights.ToString & "_ConfigureMaxDemand"
+                        strSecurityCk = "ALR" & intAccessRights.ToString & "_ConfigureDisplays"
                         intSecurityCk = 1
 
 
                     Case strCategory = "communication options"            ' Comms
                         strSecurityCk = "ALR" & intAccessRights.ToString & "_ConfigureCommsOpt"
-                        strSecurityCk = "ALRa" & intAccessRights.ToString & "_Allow Enabled/Disabled MDTP"
+                        strSecurityCk1 = "ALR" & intAccessRights.ToString & "a_Allow Enabled/Disabled MDTP"
+                        strSecurityCk2 = "ALR" & intAccessRights.ToString & "_AllowElectInterface"
 
                         intSecurityCk = 2     '1 ref check for any one enabled access others require.
 
@@ -1478,6 +1479,7 @@ Public Class clsCommunications
 
         Catch ex As Exception
             System.Console.WriteLine(ex.Message.ToString)
+            mstrErrorDescription = "Billing read out error : " & ex.Message.ToString
         Finally
             mobjFlag.SignOff()
         End Try
@@ -1527,6 +1529,7 @@ Public Class clsCommunications
 
         Catch ex As Exception
             System.Console.WriteLine(ex.Message.ToString)
+            mstrErrorDescription = "Read data error : " & ex.Message.ToString
         Finally
             mobjFlag.SignOff()
         End Try
@@ -1566,6 +1569,7 @@ Public Class clsCommunications
 
         Catch ex As Exception
             System.Console.WriteLine(ex.Message.ToString)
+            mstrErrorDescription = "Read command error : " & ex.Message.ToString
         Finally
         End Try
     End Function
@@ -1607,6 +1611,7 @@ Public Class clsCommunications
 
         Catch ex As Exception
             System.Console.WriteLine(ex.Message.ToString)
+            mstrErrorDescription = "Read command error : " & ex.Message.ToString
         Finally
             mobjFlag.SignOff()
         End Try
@@ -1647,6 +1652,7 @@ Public Class clsCommunications
 
         Catch ex As Exception
             System.Console.WriteLine(ex.Message.ToString)
+            mstrErrorDescription = "Write command error : " & ex.Message.ToString
         Finally
             If blnSignOff Then
                 mobjFlag.SignOff()
@@ -1677,6 +1683,7 @@ Public Class clsCommunications
 
         Catch ex As Exception
             System.Console.WriteLine(ex.Message.ToString)
+            mstrErrorDescription = "Execute command error : " & ex.Message.ToString
         Finally
             mobjFlag.SignOff()
         End Try
@@ -1948,19 +1955,13 @@ Public Class clsCommunications
 
                                             End If
                                         Else
-                                            ' With blnAutoSignOff False, a failed read is not
-                                            ' reported. This attribute keeps its old Value and
-                                            ' strBuffer keeps the previous read's text.
-                                            ' strAddress still moves to this address below, so a
-                                            ' following attribute at the same address reuses
-                                            ' that earlier buffer.
-                                            If blnAutoSignOff Then
-                                                mobjFlag.SignOff()
-                                                '===========================
-                                                mstrErrorDescription = FormatReadDataError(mobjFlag.ErrorObj.Description, mobjFlag.ErrorObj.Source)
-                                                Return False
-                                                '================================
-                                            End If
+                                            ' A failed read ends the interrogation. With
+                                            ' blnAutoSignOff False the session is left open.
+                                            If blnAutoSignOff Then mobjFlag.SignOff()
+                                            '===========================
+                                            mstrErrorDescription = FormatReadDataError(mobjFlag.ErrorObj.Description, mobjFlag.ErrorObj.Source)
+                                            Return False
+                                            '================================
                                         End If
                                     End If
                                     strAddress = .Detail.Address
@@ -2477,8 +2478,6 @@ zExit:
         Dim intSWBytesLen As Integer = 0
 
         mobjData.Meter.MeterRLCType = bln_RLCMeter
-        mobjData.Meter.MeterHWByteLen = intHWBytesLen
-        mobjData.Meter.MeterSWByteLen = intSWBytesLen
 
         ' Addresses and lengths come from the SQL lookup keyed by the sign-on reply. When the
         ' lookup fails, the SQL layer's error text is returned.
@@ -2487,6 +2486,8 @@ zExit:
             blnAutoSignOff = False
             Return False
         End If
+        mobjData.Meter.MeterHWByteLen = intHWBytesLen
+        mobjData.Meter.MeterSWByteLen = intSWBytesLen
 
         With mobjFlag
 
@@ -2770,15 +2771,13 @@ zExit:
         'Custom start
         ReconSignRawOnReply = strSignRawOnReply.Remove(6, 1).Insert(6, "x").Remove(9, 1).Insert(9, "x").Remove(11, 1).Insert(11, "x")
 
-        ' The live raw reply is masked at positions 6, 9 and 11. These are positions 1, 4 and
-        ' 6 shifted by the five characters of the /LGZ prefix, so they line up with the mask
-        ' SignOnMeter puts on the short reply. The stored raw sign-on is masked only when it
-        ' starts with /LGZ, and both strings then drop that five-character prefix. For
-        ' example, /LGZ4ABCDEFG masks to /LGZ4AxCDxFx and then becomes AxCDxFx. Remove(11, 1)
-        ' needs a reply of at least 12 characters.
-        If strReconSignOnReply.StartsWith("/LGZ") Then
-            strReconSignOnReply = strReconSignOnReply.Remove(6, 1).Insert(6, "x").Remove(9, 1).Insert(9, "x").Remove(11, 1).Insert(11, "x")
-        End If
+        ' The live raw reply and the stored raw sign-on are both masked at positions 6, 9 and
+        ' 11. These are positions 1, 4 and 6 shifted by the five characters of the /XXXZ
+        ' prefix, so they line up with the mask SignOnMeter puts on the short reply. Both
+        ' strings then drop the five-character prefix when it is /LGZ. For example,
+        ' /LGZ4ABCDEFG masks to /LGZ4AxCDxFx and then becomes AxCDxFx. Remove(11, 1) needs a
+        ' reply of at least 12 characters.
+        strReconSignOnReply = strReconSignOnReply.Remove(6, 1).Insert(6, "x").Remove(9, 1).Insert(9, "x").Remove(11, 1).Insert(11, "x")
         If ReconSignRawOnReply.StartsWith("/LGZ") Then
             ReconSignRawOnReply = ReconSignRawOnReply.Substring(5)
 
@@ -3034,7 +3033,7 @@ zExit:
             Case strError.ToLower.Contains("this meter does not support access level 3")
                 strMod = "msgNoALR3, This Meter Does Not Support Access Level 3, "
             Case Else
-                strMod = strError & " : " & strSource
+                strMod = strError
         End Select
 
         '******************************************************************************************

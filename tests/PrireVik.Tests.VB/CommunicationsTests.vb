@@ -89,6 +89,22 @@ Public Class CommunicationsTests
     End Sub
 
     <Fact>
+    Public Sub InterrogateMeterRecordsTheHWAndSWByteLengths()
+        Dim objData = InterrogatedCommunications().Data
+        Assert.Equal(2, objData.Meter.MeterHWByteLen)
+        Assert.Equal(2, objData.Meter.MeterSWByteLen)
+    End Sub
+
+    <Fact>
+    Public Sub InterrogateMeterWithoutSignOffReportsAFailedRead()
+        Dim objComms = NewCommunications("admin")
+        objComms.Data.Categories.Add("Extra", True).Attributes.Add("Unread", strAddress:="0900", intLength:=0, blnReadAtSignOn:=True, strAlias:="Unread")
+        Assert.False(objComms.InterrogateMeter(False))
+        Assert.StartsWith("msgLengthInvalid", objComms.ErrorDescription)
+        objComms.Flag.SignOff()
+    End Sub
+
+    <Fact>
     Public Sub InterrogateMeterRefusesAMeterTheDatabaseDoesNotKnow()
         Using objOther As New MeterFixture(strIdent:="/LGZ5XYZ9001.B01")
             Dim objComms = NewCommunications("admin", objOther)
@@ -116,6 +132,37 @@ Public Class CommunicationsTests
         Assert.Equal("0101", MeterBytes("0F00", 2))
         Assert.Equal("20202061646D696E", MeterBytes("0F10", 8))
         Assert.Contains("W2<STX>0F04(01)", mobjMeter.Text)
+    End Sub
+
+    ''' <summary>
+    ''' Interrogates as strUser, adds strCategory with strAttribute at 0900 to the data, configures,
+    ''' and returns the byte the meter then holds at 0900.
+    ''' </summary>
+    Private Function ConfigureAddedAttribute(ByVal strUser As String, ByVal strCategory As String, ByVal strAttribute As String) As String
+        Dim objComms = NewCommunications(strUser)
+        Assert.True(objComms.InterrogateMeter(), objComms.ErrorDescription)
+        objComms.Data.Categories.Add(strCategory, True).Attributes.Add(strAttribute, "5", "05", "0900", blnConfigureData:=True)
+        Assert.True(objComms.ConfigureMeter(), objComms.ErrorDescription)
+        Return MeterBytes("0900", 1)
+    End Function
+
+    <Fact>
+    Public Sub ConfigureMeterWritesCommunicationOptionsTheUserMaySet()
+        Assert.Equal("05", ConfigureAddedAttribute("admin", "Communication Options", "Optical Baud Rate"))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigureMeterGatesDisplayLegendsByTheDisplaysKey()
+        Assert.Equal("05", ConfigureAddedAttribute("operator", "Display Legends", "Legend 1"))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigureMeterAcceptsTheSameMeterOfAnotherMaker()
+        Using objOther As New MeterFixture(strIdent:="/ABC5SIM4001.B01")
+            Dim objComms = NewCommunications("admin", objOther)
+            Assert.True(objComms.InterrogateMeter(), objComms.ErrorDescription)
+            Assert.True(objComms.ConfigureMeter(), objComms.ErrorDescription)
+        End Using
     End Sub
 
     <Fact>

@@ -137,6 +137,29 @@ Public Class MeterModelTests
     End Sub
 
     <Fact>
+    Public Sub CrossReferenceTakesAttributesAtAddressZero()
+        Dim objCategories As New clsCategories
+        With objCategories.Add("Displays", True).Attributes
+            .Add("Legend 1", strAddress:="0000")
+            .Add("Legend 2", strAddress:="0000")
+        End With
+        objCategories.BuildAttributeCrossReference()
+        Assert.Equal("Legend 2", objCategories("Displays").Attributes("Legend 1").Detail.MatchingAttributes)
+    End Sub
+
+    <Fact>
+    Public Sub CrossReferenceKeepsANameThatAnotherEndsWith()
+        Dim objCategories As New clsCategories
+        With objCategories.Add("Maximum Demand", True).Attributes
+            .Add("Max Rate", strAddress:="0010")
+            .Add("MD Period", strAddress:="0010")
+            .Add("Rate", strAddress:="0010")
+        End With
+        objCategories.BuildAttributeCrossReference()
+        Assert.Equal("Max Rate,MD Period", objCategories("Maximum Demand").Attributes("Rate").Detail.MatchingAttributes)
+    End Sub
+
+    <Fact>
     Public Sub AnUnknownHardwareIsRefusedWithTheMetersError()
         Dim objData = LoggedOnData(mobjFixture)
 
