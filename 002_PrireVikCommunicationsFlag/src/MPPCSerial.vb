@@ -111,8 +111,7 @@ Public Class clsMPPCFlag
     ' Always Force A Block Size Of 256 To Force A Serial Turn Around Delay
 
     Dim oldWriteBlockSize As clsFlagBase.ReadWriteBlockSize = MyBase.WriteBlockSize
-    ' Both write methods save the caller's block size and restore it before returning. An
-    ' exception from StripAddress skips the restore.
+    ' Both write methods save the caller's block size and restore it before returning.
     MyBase.WriteBlockSize = clsFlagBase.ReadWriteBlockSize.block256Bytes
 
     If WriteData(pstrCommandAddress, strData) Then
@@ -232,13 +231,13 @@ Public Class clsMPPCFlag
   ''' <summary>
   ''' Takes the first 4 characters as the address and, through ByRef, leaves the caller's string
   ''' holding characters 6 to Len-1. For example, a 10-character "AAAA:DDDDX" returns "AAAA" and
-  ''' leaves "DDDD". Inputs shorter than 6 characters give Mid a negative length, which throws.
+  ''' leaves "DDDD". Inputs of 6 characters or fewer leave an empty string.
   ''' </summary>
   Private Function StripAddress(ByRef pstrData As String) As String
     Dim strData As String
 
     strData = Mid$(pstrData, 1, 4)
-    pstrData = Mid$(pstrData, 6, pstrData.Length - 6)
+    pstrData = Mid$(pstrData, 6, Math.Max(pstrData.Length - 6, 0))
 
     Return strData
   End Function

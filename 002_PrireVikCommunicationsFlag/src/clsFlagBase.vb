@@ -541,8 +541,9 @@ ByVal enuWriteType As ReadWriteType, _
 
     ''' <summary>
     ''' Sends the B0 sign-off telegram. If the one-shot buffer is set, it is cleared and True is
-    ''' returned without sending. Otherwise the telegram is sent at the current rate, then again at
-    ''' the forced rate or at the sign-on rate. Returns False if the port cannot be opened.
+    ''' returned without sending. Otherwise the telegram is sent at the current rate and, unless the
+    ''' meter answers NAK, again at the forced rate or at the sign-on rate. Returns False if the port
+    ''' cannot be opened.
     ''' </summary>
     Public Function SignOff() As Boolean
         'Sends The End-Of-Transmission Character To Terminate The Current Session
@@ -623,6 +624,7 @@ ByVal enuWriteType As ReadWriteType, _
 
 
         Catch ex As Exception
+            m_blnSigningOff = False
             LogError(ex.Message, ex.Source)
             Return False
         End Try
@@ -653,7 +655,7 @@ ByVal enuWriteType As ReadWriteType, _
                         .Enabled = False
                         .Enabled = True
                     End With
-                    Do While .BytesToWrite > 0 And (Now.Ticks - lngTicks < TimeOutSeconds * 1000)
+                    Do While .BytesToWrite > 0 And (Now.Ticks - lngTicks < TimeOutSeconds * TimeSpan.TicksPerSecond)
                         Application.DoEvents()
                         Application.DoEvents()
                     Loop
@@ -692,7 +694,7 @@ ByVal enuWriteType As ReadWriteType, _
                         .Enabled = False
                         .Enabled = True
                     End With
-                    Do While .BytesToWrite > 0 And (Now.Ticks - lngTicks < TimeOutSeconds * 1000)
+                    Do While .BytesToWrite > 0 And (Now.Ticks - lngTicks < TimeOutSeconds * TimeSpan.TicksPerSecond)
                         Application.DoEvents()
                         Application.DoEvents()
                     Loop
@@ -734,7 +736,7 @@ ByVal enuWriteType As ReadWriteType, _
             If m_msc.IsOpen Then
 
                 ' At 9600 baud or below, the default gap follows the read block size: 2 and 4
-                ' bytes give 2 s, 8 and 16 give 4 s, and 32 gives 6 s.
+                ' bytes give 2 s, 8 and 16 give 4 s, and 32 and more give 6 s.
                 If (TimeOutSeconds = -1 And m_msc.BaudRate <= 9600) Then
                     Select Case m_ReadBlockSize
                         Case ReadWriteBlockSize.block2Bytes, ReadWriteBlockSize.block4Bytes
@@ -743,7 +745,7 @@ ByVal enuWriteType As ReadWriteType, _
                         Case ReadWriteBlockSize.block8Bytes, ReadWriteBlockSize.block16Bytes
 
                             TimeOutSeconds = 4
-                        Case ReadWriteBlockSize.block32Bytes
+                        Case ReadWriteBlockSize.block32Bytes, ReadWriteBlockSize.block64Bytes, ReadWriteBlockSize.block128Bytes, ReadWriteBlockSize.block256Bytes
                             TimeOutSeconds = 6
                     End Select
 
@@ -928,8 +930,8 @@ ByVal enuWriteType As ReadWriteType, _
                     RaiseEvent Receive(data)
                 End If
 
-                ' While signing off, nothing is logged and the function returns False, whatever
-                ' arrived.
+                ' While signing off, nothing is logged, and a complete reply (the meter's NAK)
+                ' returns True.
                 If m_blnSigningOff = False Then
                     Select Case data
 
@@ -951,6 +953,8 @@ ByVal enuWriteType As ReadWriteType, _
                             End If
 
                     End Select
+                Else
+                    ReceiveData = Not blnMoreData
                 End If
 
                 ' The turnaround delay runs after every receive, successful or not, before the
@@ -1404,11 +1408,10 @@ ByVal enuWriteType As ReadWriteType, _
                             If Left(Right(strTempRXData, 2), 1) = m_objChars.EOT Then
 
                                 blnAck = True
-                                ' Drops the first two and last three characters. For example, a
-                                ' 12-character block yields 7.
-                                strRx = strRx & strTempRXData.Substring(2, strTempRXData.Length - 5)
                                 If CheckBCC(strTempRXData) Then
-
+                                    ' Drops the first two and last three characters. For example, a
+                                    ' 12-character block yields 7.
+                                    strRx = strRx & strTempRXData.Substring(2, strTempRXData.Length - 5)
 
                                     If Send(m_objChars.ACK) Then
                                         blnAck = True

@@ -87,6 +87,17 @@ Public Class FlagTests
     End Sub
 
     <Fact>
+    Public Sub ReadWithABlockOf64BytesAt9600BaudWaitsForTheReply()
+        Dim objFlag = SignedOnFlag()
+        Dim strRead As String = ""
+        objFlag.ReadBlockSize = clsFlagBase.ReadWriteBlockSize.block64Bytes
+
+        Assert.True(objFlag.ReadData("0800", 7, strRead), objFlag.ErrorObj.Description)
+        Assert.Equal("53494D34303031", strRead)
+        objFlag.SignOff()
+    End Sub
+
+    <Fact>
     Public Sub ExtendedModeSendsTheAddressInAnNLTelegram()
         Dim objFlag = SignedOnFlag()
         Dim strRead As String = ""
@@ -124,7 +135,7 @@ Public Class FlagTests
     End Sub
 
     <Fact>
-    Public Sub SignOffSendsB0AtTheSessionRateAndAgainAtTheSignOnRate()
+    Public Sub SignOffEndsAtTheMeterNAKToTheFirstB0()
         Dim objFlag = SignedOnFlag()
         Dim intChanges As Integer = 0
         AddHandler objFlag.SettingsChange, Sub() intChanges += 1
@@ -132,9 +143,21 @@ Public Class FlagTests
 
         Assert.True(objFlag.SignOff())
         Assert.False(objFlag.FlagSerialPort.IsOpen)
-        Assert.Equal(300, objFlag.FlagSerialPort.BaudRate)
-        Assert.Equal(1, intChanges)
-        Assert.Equal(2, mobjMeter.Text.Split({"<SOH>B0<ETX>"}, StringSplitOptions.None).Length - 1)
+        Assert.Equal(0, intChanges)
+        Assert.Equal(1, mobjMeter.Text.Split({"<SOH>B0<ETX>"}, StringSplitOptions.None).Length - 1)
+    End Sub
+
+    <Fact>
+    Public Sub SignOnWorksAfterASignOffThatCouldNotReopenThePort()
+        Dim objFlag = SignedOnFlag()
+        mobjMeter.Dispose()
+
+        Assert.False(objFlag.SignOff())
+        Using objOther As New MeterFixture
+            objFlag.CommPort = objOther.PortName
+            Assert.True(objFlag.SignOn("", "", True), objFlag.ErrorObj.Description)
+            objFlag.SignOff()
+        End Using
     End Sub
 
     <Fact>
