@@ -97,6 +97,7 @@ namespace PrireVik.MUT.User
 							}
 
 						}
+						blnRetVal = true;
 						//now add users from xml file
 						foreach ( object Row in objDtUserFile.Rows) {
                             DataRow objDrUserFile1 = (DataRow)Row;
@@ -121,18 +122,19 @@ namespace PrireVik.MUT.User
 									case "level 1":
 										intUserLevel = 1;
 										break;
+									default:
+										intUserLevel = 0;
+										break;
 								}
 								string strAccessDesc = objDrUserFile1[4].ToString();
 								intUserAccessLevel = Conversions.ToInteger(strAccessDesc.Substring(strAccessDesc.Length - 1, 1));
 								string strUsername = objDrUserFile1["username"].ToString();
 								string strUserPassword = objEncDecrypt.Decrypt(objDrUserFile1["password"].ToString());
-								blnRetVal = SaveUser(ref strUsername, ref strUserPassword, ref intUserLevel, ref intUserAccessLevel);
+								blnRetVal = SaveUser(ref strUsername, ref strUserPassword, ref intUserLevel, ref intUserAccessLevel) && blnRetVal;
 
 							}
 
 						}
-
-						blnRetVal = true;
 					}
 					else
 					{
@@ -387,8 +389,9 @@ namespace PrireVik.MUT.User
                 mblnUsersFetched = true;
 				return objUsers;
 			}
-			catch (Exception)
+			catch (Exception ex)
 			{
+				mstrCurrentError = ex.Message.ToString();
 				return null;
 			}
 	}

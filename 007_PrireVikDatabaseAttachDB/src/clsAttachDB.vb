@@ -200,6 +200,8 @@ Public Class clsAttachDB
         Catch ex As Exception
             mstrErrorMessage = ex.Message
             Return False
+        Finally
+            SQLServer.DisConnect()
         End Try
     End Function
 
@@ -218,6 +220,7 @@ Public Class clsAttachDB
             mstrErrorMessage = "DetachDB:" & ex.Message
             Return False
         Finally
+            If SQLServer IsNot Nothing Then SQLServer.DisConnect()
             SQLServer = Nothing
         End Try
     End Function
@@ -257,6 +260,7 @@ Public Class clsAttachDB
                 Return False
             End Try
         Finally
+            If SQLServer IsNot Nothing Then SQLServer.DisConnect()
             SQLServer = Nothing
         End Try
 
@@ -285,6 +289,7 @@ Public Class clsAttachDB
             Console.WriteLine("Database Found " + mstrErrorMessage)
             Return False
         Finally
+            If SQLServer IsNot Nothing Then SQLServer.DisConnect()
             SQLServer = Nothing
             db = Nothing
         End Try
@@ -319,6 +324,7 @@ Public Class clsAttachDB
             Console.WriteLine("Database Path " & mstrErrorMessage)
             Return False
         Finally
+            If SQLServer IsNot Nothing Then SQLServer.DisConnect()
             SQLServer = Nothing
             db = Nothing
         End Try
@@ -462,6 +468,7 @@ Public Class clsAttachDB
                                CRLF & ex.Message
             Return False
         Finally
+            SqlServer.DisConnect()
             SqlServer = Nothing
         End Try
 

@@ -32,6 +32,14 @@ namespace SQLDMO
             mobjConnection.Open();
         }
 
+        /// <summary>Ends the connection and with it the session, as SQL-DMO keeps no pool of connections.</summary>
+        public void DisConnect()
+        {
+            if (mobjConnection == null) return;
+            SqlConnection.ClearPool(mobjConnection);
+            mobjConnection.Close();
+        }
+
         /// <summary>
         /// There is no service to start: a server that accepts the login counts as running. With
         /// StartMode true the object stays connected, as SQL-DMO does.

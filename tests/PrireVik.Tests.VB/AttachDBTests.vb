@@ -61,6 +61,11 @@ Public Class AttachDBTests
         Return CStr(Execute(strName, "SELECT Text FROM Mark"))
     End Function
 
+    ''' <summary>Waits up to a second for the server to hold no session on master but the asking one.</summary>
+    Private Function MasterSessionsEnded() As Boolean
+        Return Threading.SpinWait.SpinUntil(Function() CInt(Execute("master", "SELECT COUNT(*) FROM sysprocesses WHERE spid <> @@SPID AND db_name(dbid) = 'master'")) = 0, 1000)
+    End Function
+
     <Fact>
     Public Sub InitialiseDatabaseFirstStartMovesTheNewFilesIntoTheDataFolderAndAttaches()
         MakeNewFiles("ATT_FIRST", "first")
@@ -86,6 +91,7 @@ Public Class AttachDBTests
         Dim objAttach = NewAttach("ATT_SECOND")
         Assert.True(objAttach.InitialiseDatabase(), objAttach.ErrorMessage)
 
+        Assert.True(MasterSessionsEnded())
         Assert.Equal(arrFiles, Directory.GetFiles(mstrDataFolder))
         Assert.Equal("second", Mark("ATT_SECOND"))
     End Sub
@@ -133,6 +139,7 @@ Public Class AttachDBTests
             Assert.ThrowsAny(Of Exception)(Function() New SqlCommand("SELECT 1", objSession).ExecuteScalar())
         End Using
 
+        Assert.True(MasterSessionsEnded())
         Assert.Equal("backed up", Mark("ATT_UPDATE"))
     End Sub
 

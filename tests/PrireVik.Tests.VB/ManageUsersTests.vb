@@ -161,6 +161,22 @@ Public Class ManageUsersTests
     End Sub
 
     <Fact>
+    Public Sub AnImportedUnknownLevelNameDoesNotTakeTheLevelOfTheRowBefore()
+        Dim objData = LogOn(mobjFixture, "operator", "operator")
+        Dim strFile = Path.Combine(mobjFixture.Root, "levels.xml")
+        AddUser(objData, "mu_a_high", "high", 3, 4)
+        AddUser(objData, "mu_b_odd", "odd", 2, 4)
+        Assert.True(objData.User.WriteUsersFile(strFile))
+        File.WriteAllText(strFile, File.ReadAllText(strFile).Replace("<levelname>Level 2<", "<levelname>Level 4<"))
+
+        Assert.True(objData.User.ReadUsersFile(strFile))
+
+        Assert.Equal(0, CInt(objData.SQL.ValidateUser("mu_b_odd").Tables(0).Rows(0)("user level id")))
+        objData.SQL.DeleteUser("mu_a_high")
+        objData.SQL.DeleteUser("mu_b_odd")
+    End Sub
+
+    <Fact>
     Public Sub TheUserLevelLocksNewEditAndDelete()
         Dim ucScreen As New ucManageUsers
         Using frmHost = Host(LogOn(mobjFixture, "operator", "operator"), ucScreen)
