@@ -61,8 +61,8 @@ Public Class ucUserOptions
         If dirty = False Then 'Close to exit
             If pobjData.User.FetchUserOptions() = False Then RaiseShowMessage(pobjData.CurrentError)
             MyBase.CloseButton()
+            Dispose()
         End If
-        Dispose()
     End Sub
 #End Region
 
@@ -481,16 +481,15 @@ accepted:
 
         ' This parses as (Length = 0) = True, so it is true only for an empty box.
         If txtFlagPassword.Text.Length = 0 = True Then
-            dirty = False
+            ' Nothing is stored, so Dirty keeps what the other edits made it.
         Else
             ' The password is copied into UserOptions only when its length equals the level's
-            ' limit. With a limit of 8, "ABC123" is not stored and "ABC12345" is. Access levels
-            ' outside 1 to 4 leave mx at 0, so no typed password is ever stored.
+            ' limit. With a limit of 8, "ABC123" is not stored and "ABC12345" is, and Dirty is left
+            ' as it is for the shorter one. Access levels outside 1 to 4 leave mx at 0, so no typed
+            ' password is ever stored.
             If txtFlagPassword.Text.Length = mx Then
                 dirty = True
                 pobjData.User.UserOptions.FlagPassword = txtFlagPassword.Text
-            Else
-                dirty = False
             End If
         End If
     End Sub

@@ -109,9 +109,8 @@ Public Class ucBase
                 Console.WriteLine("dirtyvalue:" & value)
                 mblnDirty = value
                 RaiseEvent DataChanged(mblnDirty)
-                ' Save is left untouched only when both DisableSave and DisableRevert are set; if
-                ' either is False, the second block sets SaveEnabled to the value anyway.
-                ' SaveEnabled still applies the SaveIT check.
+                ' Save follows the value unless DisableSave is set, and Revert unless DisableRevert
+                ' is set. SaveEnabled still applies the SaveIT check.
                 If mblnDisableSave = False Then
                     tsbRevert.Enabled = value
                     SaveEnabled = value
@@ -122,9 +121,8 @@ Public Class ucBase
                 ' DataChanged is raised on every set, even when the value has not changed.
                 If mblnDisableRevert = False Then
                     tsbRevert.Enabled = value
-                    SaveEnabled = value
                 Else
-                    tsbRevert.Enabled = value
+                    tsbRevert.Enabled = False
                 End If
             Else
                 Console.WriteLine("dirtyvalue:" & value)
@@ -139,9 +137,8 @@ Public Class ucBase
 
                 If mblnDisableRevert = False Then
                     tsbRevert.Enabled = value
-                    SaveEnabled = value
                 Else
-                    tsbRevert.Enabled = value
+                    tsbRevert.Enabled = False
                 End If
             End If
         End Set
@@ -180,7 +177,7 @@ Public Class ucBase
         End Get
         Set(ByVal value As Boolean)
             mblnDisableprint = value
-            tsbPrint.Enabled = value
+            tsbPrint.Enabled = Not value
         End Set
     End Property
 
@@ -193,10 +190,9 @@ Public Class ucBase
                 If mblnDirty = True Then
                     Select Case System.Windows.Forms.MessageBox.Show(ConfigDisplayText("msgsavechanges", Me.pstrCulture, "information", "Save Changes?"), ConfigDisplayText("msgsavechangestitle", Me.pstrCulture, "information", "There are unsaved changes."), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1, 0)
                         Case DialogResult.Yes
+                            ' SaveButton clears Dirty once the save is done. A failed save leaves it
+                            ' set, for a screen whose CloseButton checks it before closing.
                             SaveButton()
-                            ' The field is set directly, so no DataChanged is raised; CloseButton
-                            ' removes the screen right after.
-                            mblnDirty = False
                         Case DialogResult.No
                             mblnDirty = False
                     End Select
@@ -747,7 +743,8 @@ Public Class ucBase
                 End If
             ' Each TOU tab is judged on its own attribute. Names added here are later set Enabled
             ' = True by DisabledTOUControls while everything else it walks is disabled. A disabled
-            ' emergency tab only sets its flag and adds no names.
+            ' emergency tab adds no names, but flags the screen and starts an empty list so that
+            ' its tab is walked.
             Case 3
                 mblnDisabledControls = False
                 If pobjData.Categories("Security").Attributes.Exists(strTempAttribute2) Then
@@ -755,6 +752,8 @@ Public Class ucBase
                         blnDisableEmergTOU = False
                     Else
                         blnDisableEmergTOU = True
+                        mblnDisabledControls = True
+                        If arrExcludeList Is Nothing Then arrExcludeList = New String() {}
                     End If
                 End If
 
@@ -1081,6 +1080,9 @@ Public Class ucBase
 
                 If arrExcludeList Is Nothing = False Then
                     DisabledControls(Me.Controls(0).Controls(0).Controls, arrExcludeList)
+                    ' The listed controls stay editable, so their edits must still make the screen
+                    ' dirty.
+                    mblnDisabledControls = False
                 Else
                     DisabledControls(Me.Parent.Controls(0).Controls(0).Controls)
                 End If

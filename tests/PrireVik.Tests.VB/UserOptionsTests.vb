@@ -116,6 +116,59 @@ Public Class UserOptionsTests
         objData.SQL.DeleteUser("mu_close")
     End Sub
 
+    <Fact>
+    Public Sub CloseWithAFailedSaveKeepsTheScreenAndItsChanges()
+        Dim objData = NewUser("mu_keep")
+        Dim ucScreen As New ucUserOptions
+        Using frmHost = Host(objData, ucScreen)
+            ChangeOptions(ucScreen)
+            objData.User.UserOptions.Modified = False
+            Dim fnAnswered = AnswerMessageBox("Yes")
+            Item(ucScreen, "tsMain", "tsbClose").PerformClick()
+            Assert.True(fnAnswered())
+            Assert.False(ucScreen.IsDisposed)
+            Assert.Equal({"4", "9600", "100"}, Shown(ucScreen))
+        End Using
+        objData.SQL.DeleteUser("mu_keep")
+    End Sub
+
+    ''' <summary>
+    ''' With a meter loaded the user may save, so the base asks first.
+    ''' </summary>
+    <Fact>
+    Public Sub CloseWithAMeterLoadedAsksAgainAfterAFailedSave()
+        Dim objData = NewUser("mu_again")
+        objData.Meter.CoreMeterID = 1
+        Dim ucScreen As New ucUserOptions
+        Using frmHost = Host(objData, ucScreen)
+            ChangeOptions(ucScreen)
+            objData.User.UserOptions.Modified = False
+            Dim fnAgain As Func(Of Boolean) = Function() False
+            AddHandler ucScreen.ShowMessage, Sub() fnAgain = AnswerMessageBox("No")
+            Dim fnAnswered = AnswerMessageBox("Yes")
+            Item(ucScreen, "tsMain", "tsbClose").PerformClick()
+            Assert.True(fnAnswered())
+            Assert.True(fnAgain())
+        End Using
+        objData.SQL.DeleteUser("mu_again")
+    End Sub
+
+    ''' <summary>
+    ''' A user of meter access level 1, who sees the flag password box and may type up to 8 characters.
+    ''' </summary>
+    <Fact>
+    Public Sub AnUnfinishedFlagPasswordLeavesTheOtherChangesUnsaved()
+        AddUser(LogOn(mobjFixture, "admin", "admin"), "mu_flag", "pw", 3, 1)
+        Dim objData = LogOn(mobjFixture, "mu_flag", "pw")
+        Dim ucScreen As New ucUserOptions
+        Using frmHost = Host(objData, ucScreen)
+            ChangeOptions(ucScreen)
+            Find(Of TextBox)(ucScreen, "txtFlagPassword").Text = "A"
+            Assert.True(Item(ucScreen, "tsMain", "tsbRevert").Enabled)
+        End Using
+        objData.SQL.DeleteUser("mu_flag")
+    End Sub
+
     ''' <summary>
     ''' The seed's operator has the language de-DE, admin en-GB.
     ''' </summary>
