@@ -135,6 +135,7 @@ Public Class clsFile
         Catch ex As Exception
             mstrErrorDescription = "Error Opening File" & CRLF & ex.Message.ToString
         Finally
+            If Not objStreamReader Is Nothing Then objStreamReader.Dispose()
             objStreamReader = Nothing
             objEncrypter = Nothing
         End Try
@@ -161,11 +162,9 @@ Public Class clsFile
 
             objEncrypter = New clsEncDec
 
-            If File.Exists(strPath.Trim) Then
-                File.Delete(strPath.Trim)
-            End If
-
-            objStreamWriter = New StreamWriter(strPath.Trim)
+            ' The file is opened without truncating it; it is emptied only when the data is ready,
+            ' so a failed save leaves the existing file as it was.
+            objStreamWriter = New StreamWriter(New FileStream(strPath.Trim, FileMode.OpenOrCreate))
 
             If Not objStreamWriter Is Nothing Then
 
@@ -190,6 +189,8 @@ Public Class clsFile
                         End If
 
                         RaiseEvent Progress()
+
+                        .BaseStream.SetLength(0)
 
                         .Write(strData)
 
@@ -221,6 +222,7 @@ Public Class clsFile
             mstrErrorDescription = "Internal error"
             Console.WriteLine("SaveFile: " & ex.Message.ToString)
         Finally
+            If Not objStreamWriter Is Nothing Then objStreamWriter.Dispose()
             objStreamWriter = Nothing
             objEncrypter = Nothing
         End Try
@@ -908,7 +910,7 @@ Public Class clsFile
 
             Do
                 intOffset += 1
-            Loop Until Not (strData.Substring(intOffset - 1, 1) = " " Or strData.Substring(intOffset - 1) = TAB)
+            Loop Until Not (strData.Substring(intOffset - 1, 1) = " " Or strData.Substring(intOffset - 1, 1) = TAB)
 
             strValue = strData.Substring(intOffset - 1)
 
@@ -916,7 +918,7 @@ Public Class clsFile
 
             strName = strValue.Substring(0, intOffset - 1)
 
-            strValue = strValue.Substring(intOffset - 1)
+            strValue = strValue.Substring(intOffset).Trim
 
             If objMiscAttribute.Exists(strName) Then
                 objMiscAttribute.Item(strName).Value() = strValue
@@ -1151,6 +1153,8 @@ Public Class clsFile
         Dim intIndex As Integer
 
         Try
+
+            strData = Replace(strData, TAB, "")
 
             With objMiscAttribute
 

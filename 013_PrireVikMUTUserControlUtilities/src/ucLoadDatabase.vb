@@ -121,9 +121,11 @@ Public Class ucLoadDatabase
             objXMLStartup.Close()
 
         Catch ex As Exception
-            ' A read failure is only written to the console and is never shown to the user.
+            ' A read failure is written to the console and shown to the user.
             Console.WriteLine("GetDatabaseFileNames: " & ex.Message)
+            RaiseShowMessage(ConfigDisplayText("ucLoadDatabase", pstrCulture, "msgnostartup", "Failed to Read the Database File Names From the Startup File"))
         Finally
+            If objXMLStartup IsNot Nothing Then objXMLStartup.Close()
             objXMLStartup = Nothing
             strDummy = ""
         End Try
@@ -133,12 +135,12 @@ Public Class ucLoadDatabase
     Private Function CopyFile() As Boolean
         Try
             'Copy Database file
-            If File.Exists(txtFilePathName.Text) Then
-                ' The log file is expected beside the selected MDF under its configured name. Both
-                ' copies overwrite existing files and always take the configured names.
+            If File.Exists(Path.Combine(mstrPath, mstrFile)) Then
+                ' The log file is expected beside the MDF picked in the dialog under its configured
+                ' name. Both copies overwrite existing files and always take the configured names.
                 If File.Exists(Path.Combine(mstrPath, mstrLDFFileName)) Then
                     'Copy database
-                    File.Copy(txtFilePathName.Text, Path.Combine(mstrAppPath, mstrMDFFileName), True)
+                    File.Copy(Path.Combine(mstrPath, mstrFile), Path.Combine(mstrAppPath, mstrMDFFileName), True)
                     'Copy log file
                     File.Copy(Path.Combine(mstrPath, mstrLDFFileName), _
                                 Path.Combine(mstrAppPath, mstrLDFFileName), True)
@@ -155,9 +157,9 @@ Public Class ucLoadDatabase
 
             Return True
         Catch ex As Exception
-            ' No message is raised here, so after a failed copy the user sees neither an error nor
-            ' the completion message.
+            ' A failed copy, which may leave the MDF copied and the LDF not, is shown to the user.
             Console.WriteLine("CopyFile: " & ex.Message)
+            RaiseShowMessage(ConfigDisplayText("ucLoadDatabase", pstrCulture, "msgcopyfailed", "Failed to Copy the Database Files. Please Retry."))
             Return False
         End Try
 
@@ -173,9 +175,9 @@ Public Class ucLoadDatabase
             mstrPath = Path.GetDirectoryName(txtFilePathName.Text)
             mstrFile = Path.GetFileName(txtFilePathName.Text)
 
-            ' Load is enabled only when the selected name matches the configured MDF name, so the
-            ' copied database keeps the name the startup file expects.
-            If mstrFile = mstrMDFFileName Then
+            ' Load is enabled only when the selected name matches the configured MDF name in any
+            ' letter case; the copy takes the name the startup file expects.
+            If String.Equals(mstrFile, mstrMDFFileName, StringComparison.OrdinalIgnoreCase) Then
                 btnLoad.Enabled = True
             Else
                 RaiseShowMessage(ConfigDisplayText("ucLoadDatabase", pstrCulture, "msgwrongfile", "Wrong Database File Selected. Please Reselect"))

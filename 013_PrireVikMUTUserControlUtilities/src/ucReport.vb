@@ -88,7 +88,7 @@ Public Class ucReport
     End Sub
 
     ''' <summary>
-    ''' Any failure while saving is written to the console only, and the user sees no message.
+    ''' Any failure while saving is written to the console and shown to the user as a message.
     ''' </summary>
     Protected Overrides Sub SaveButton()
 
@@ -116,6 +116,7 @@ Public Class ucReport
             End If
         Catch ex As Exception
             Console.WriteLine("savebutton " & ex.Message.ToString)
+            RaiseShowMessage(ConfigDisplayText("ucReport", pstrCulture, "msgsavefailed", "Failed To Save Report"))
         End Try
 
     End Sub
@@ -349,19 +350,21 @@ Public Class ucReport
                                                         len = ipstr.Length
 
 
-                                                        ' For 60 characters the pieces start at 0, 21 and
+                                                        ' For 60 characters the pieces start at 0, 20 and
                                                         ' 40, each 20 long. CInt rounds the divisions when
-                                                        ' the length is not a multiple of 3.
-                                                        ipstr = ipstr.Substring(0, CInt(len / 3)) & Environment.NewLine & ipstr.Substring(CInt(len / 3 + 1), CInt(len / 3)) & Environment.NewLine & ipstr.Substring(CInt(ipstr.Length - len / 3))
+                                                        ' the length is not a multiple of 3, and the last
+                                                        ' piece takes the rest.
+                                                        ipstr = ipstr.Substring(0, CInt(len / 3)) & Environment.NewLine & ipstr.Substring(CInt(len / 3), CInt(len / 3)) & Environment.NewLine & ipstr.Substring(2 * CInt(len / 3))
 
                                                     End If
 
                                                     ' Security aliases keep the text before the first
                                                     ' "_" as it is and translate only the rest. Example:
                                                     ' "A_Key" gives "A_" plus the ucSecurity text for
-                                                    ' "Key".
-                                                    If strCategory.ToLower = "security" Then
-                                                        Me.addReportItem(ipstr, "(" & objAttribute.AliasName.Substring(0, objAttribute.AliasName.IndexOf("_")) & "_" & ConfigDisplayText("ucSecurity", pobjData.Culture, objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1), objAttribute.AliasName) & ")", True)
+                                                    ' "Key". Aliases without "_" are translated as
+                                                    ' other attributes are.
+                                                    If strCategory.ToLower = "security" And objAttribute.AliasName.Contains("_") Then
+                                                        Me.addReportItem(ipstr, "(" & objAttribute.AliasName.Substring(0, objAttribute.AliasName.IndexOf("_")) & "_" & ConfigDisplayText("ucSecurity", pobjData.Culture, objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1), objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1)) & ")", True)
                                                     Else
                                                         Me.addReportItem(ipstr, "(" & ConfigDisplayText("attItems", pobjData.Culture, CType(objAttribute.AttributeID, String), objAttribute.AliasName) & ")", True)
                                                     End If
@@ -386,7 +389,7 @@ Public Class ucReport
                                                     Else
                                                         If strCategory.ToLower = "security" Then
                                                             If objAttribute.AliasName.Contains("_") Then
-                                                                Me.addReportItem(objAttribute.AliasName.Substring(0, objAttribute.AliasName.IndexOf("_")) & "_" & ConfigDisplayText("ucSecurity", pobjData.Culture, objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1), objAttribute.AliasName), objAttribute.Value, True)
+                                                                Me.addReportItem(objAttribute.AliasName.Substring(0, objAttribute.AliasName.IndexOf("_")) & "_" & ConfigDisplayText("ucSecurity", pobjData.Culture, objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1), objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1)), objAttribute.Value, True)
                                                             Else
                                                                 Me.addReportItem(ConfigDisplayText("attItems", pobjData.Culture, CType(objAttribute.AttributeID, String), objAttribute.AliasName), objAttribute.Value, True)
                                                             End If
@@ -434,11 +437,12 @@ Public Class ucReport
             Next intCategory
 
             ' Runs only if the loop finished. After an exception rtfReport keeps its previous
-            ' contents.
+            ' contents and the user is told the report was not built.
             Me.constructRTF()
 
         Catch ex As Exception
             Console.WriteLine("createReport: " & ex.Message.ToString)
+            RaiseShowMessage(ConfigDisplayText("ucReport", pstrCulture, "msgreportfailed", "Failed To Build Report"))
         Finally
 
             objCategory = Nothing
@@ -631,7 +635,7 @@ Public Class ucReport
             For intIndex = 0 To strElements.GetUpperBound(0)
                 strEnergyElement = strElements(intIndex)
 
-                mstrBuffer = mstrBuffer & strTab & strEnergyElement
+                mstrBuffer = mstrBuffer & strTab & escapeRTF(strEnergyElement)
                 mstrPrint = mstrPrint & TAB & strEnergyElement
 
 
@@ -675,9 +679,9 @@ Public Class ucReport
             For intIndex = 0 To strElements.GetUpperBound(0)
                 strElement = strElements(intIndex)
 
-                ' Text is inserted unescaped, so a backslash, { or } in an item or value is read
-                ' as RTF syntax.
-                mstrBuffer = mstrBuffer & strTab & strElement
+                ' Text is escaped by escapeRTF, so a backslash, { or } in an item or value is not
+                ' read as RTF syntax.
+                mstrBuffer = mstrBuffer & strTab & escapeRTF(strElement)
                 mstrPrint = mstrPrint & If(blnIndent, TAB, "") & strElement
 
 
@@ -690,7 +694,7 @@ Public Class ucReport
             If strValue <> "" Then
                 ' \cf1 selects colour table entry 1, the red defined in constructRTF, and \cf0
                 ' returns to the default colour.
-                mstrBuffer = mstrBuffer & ": \cf1 " & strValue & "\cf0 " & strLineBreak
+                mstrBuffer = mstrBuffer & ": \cf1 " & escapeRTF(strValue) & "\cf0 " & strLineBreak
                 mstrPrint = mstrPrint & ": <red>" & strValue & "</red>" & CRLF
             Else
 
@@ -702,6 +706,24 @@ Public Class ucReport
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' Escapes \, { and } and writes characters outside ASCII as \u with a "?" fallback (the header's
+    ''' \uc1), so text is shown as it is.
+    ''' </summary>
+    Private Function escapeRTF(ByVal strText As String) As String
+        Dim strEscaped As String = ""
+        For Each chrText As Char In strText
+            If chrText = "\"c Or chrText = "{"c Or chrText = "}"c Then
+                strEscaped = strEscaped & "\" & chrText
+            ElseIf AscW(chrText) > 127 Then
+                strEscaped = strEscaped & "\u" & If(AscW(chrText) > 32767, AscW(chrText) - 65536, AscW(chrText)) & "?"
+            Else
+                strEscaped = strEscaped & chrText
+            End If
+        Next
+        Return strEscaped
+    End Function
 
     Private Sub saveReport(ByVal strFile As String)
 

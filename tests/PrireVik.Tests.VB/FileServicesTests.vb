@@ -111,4 +111,49 @@ Public Class FileServicesTests
         Assert.StartsWith("msgUnknownSignOn,Unknown SignOn,AxC1x3x.C02", strError)
     End Sub
 
+    <Fact>
+    Public Sub AFileOfAnotherTypeIsRefusedAndLeftUnlocked()
+        Dim strError As String = ""
+        Dim strPath = Path.Combine(mstrFolder, "sim4.txt")
+        File.WriteAllText(strPath, ";Meter_Utility_NET")
+
+        Assert.Null(OpenInNewData(strPath, False, False, strError))
+        Assert.Equal("Invalid file: " & strPath, strError)
+        File.Open(strPath, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub AConfigFileWithNothingToConfigureLeavesTheFileSavedBefore()
+        Dim strPath = Path.Combine(mstrFolder, "sim4.cbm")
+        File.WriteAllText(strPath, "saved before")
+        Dim objData = LoadedData(True)
+        For intCategory = 0 To objData.Categories.Count - 1
+            For intAttribute = 0 To objData.Categories(intCategory).Attributes.Count - 1
+                objData.Categories(intCategory).Attributes(intAttribute).Value = ""
+            Next
+        Next
+        objData.MiscAttributes("Meter Refresh").FRAMValue = ""
+        Dim objFile As New clsFile
+
+        Assert.False(objFile.SaveFile(strPath, objData))
+        Assert.Equal("Error Calculating Checksum. Please Check Configuration Attributes", objFile.ErrorDescription)
+        Assert.Equal("saved before", File.ReadAllText(strPath))
+    End Sub
+
+    <Fact>
+    Public Sub MiscOptionsInAFileSetTheMiscAttributes()
+        Dim strPath = Path.Combine(mstrFolder, "sim4.muc")
+        Dim objFile As New clsFile
+        Assert.True(objFile.SaveFile(strPath, LoadedData(False)), objFile.ErrorDescription)
+        File.AppendAllText(strPath, ";BeginCategory Misc. Options" & vbCrLf & ";" & vbTab & "BeginAttributes" & vbCrLf &
+                           ";" & vbTab & vbTab & "PROGRAMMING_TAG: Enabled" & vbCrLf & ";" & vbTab & "EndAttributes" & vbCrLf &
+                           ";" & vbTab & "BeginData" & vbCrLf & vbTab & vbTab & "Byte 0x0F05 0x07" & vbCrLf & ";" & vbTab & "EndData" & vbCrLf & ";EndCategory" & vbCrLf)
+
+        Dim strError As String = ""
+        Dim objOpened = OpenInNewData(strPath, False, False, strError)
+        Assert.True(objOpened IsNot Nothing, strError)
+        Assert.Equal("Enabled", objOpened.MiscAttributes("PROGRAMMING_TAG").Value)
+        Assert.Equal("07", objOpened.MiscAttributes("PROGRAMMING_TAG").FRAMValue)
+    End Sub
+
 End Class

@@ -38,11 +38,35 @@ Public Class UtilitiesTests
         Return ucScreen
     End Function
 
-    Private Function Report() As ucReport
+    ''' <summary>
+    ''' The report of the loaded meter, after objChange (when given) has changed its data.
+    ''' </summary>
+    Private Function Report(Optional ByVal objChange As Action(Of clsData) = Nothing) As ucReport
         Dim objData = MeterModelTests.LoggedOnData(mobjFixture)
         Assert.True(MeterModelTests.LoadMeter(objData, "0541", "0003"), objData.CurrentError)
+        If objChange IsNot Nothing Then objChange(objData)
         Return Host(New ucReport, objData)
     End Function
+
+    ''' <summary>
+    ''' The report text in FRAM view, switched to by the mode button a right-click shows.
+    ''' </summary>
+    Private Shared Function FramText(ByVal ucScreen As ucReport) As String
+        Dim cmdMode = Find(Of Button)(ucScreen, "cmdMode")
+        cmdMode.Show()
+        cmdMode.PerformClick()
+        Return Find(Of RichTextBox)(ucScreen, "rtfReport").Text
+    End Function
+
+    ''' <summary>
+    ''' A security right the user has set is reported (ConfigureData), with the alias given.
+    ''' </summary>
+    Private Shared Sub SetSecurity(ByVal objData As clsData, ByVal strAlias As String)
+        With objData.Categories("Security").Attributes("ALR1_ConfigureRateSwitching")
+            .AliasName = strAlias
+            .Detail.ConfigureData = True
+        End With
+    End Sub
 
     ''' <summary>
     ''' Answers the next modal dialog: types strFileName into a file dialog's name box (when given)
@@ -112,6 +136,43 @@ Public Class UtilitiesTests
         Assert.Contains(vbLf & "Maximalleistung" & vbLf & vbTab, strText)
     End Sub
 
+    <Fact>
+    Public Sub TextWithBackslashesBracesAndOtherLettersIsShownAsItIs()
+        Dim ucScreen = Report(Sub(objData) objData.Meter.HardwareDescription = "Zähler Ω {L1\L2}")
+
+        Assert.Contains(vbTab & "Zähler Ω {L1\L2}" & vbLf, Find(Of RichTextBox)(ucScreen, "rtfReport").Text)
+    End Sub
+
+    <Fact>
+    Public Sub ASecurityAliasWithoutATranslationShowsItsPrefixOnce()
+        Dim ucScreen = Report(Sub(objData) SetSecurity(objData, "ALR1_ConfigureRateSwitching"))
+
+        Assert.Contains(vbTab & "ALR1_ConfigureRateSwitching: ", Find(Of RichTextBox)(ucScreen, "rtfReport").Text)
+    End Sub
+
+    <Fact>
+    Public Sub FramViewShowsASecurityAliasWithoutUnderscore()
+        Dim ucScreen = Report(Sub(objData) SetSecurity(objData, "Access Password"))
+
+        Assert.Contains(": (Access Password)", FramText(ucScreen))
+        Assert.Empty(mlstMessages)
+    End Sub
+
+    <Fact>
+    Public Sub FramViewShowsLongFramTextWhole()
+        Const FRAMValue As String = "000102030405060708090A0B0C0D0E0F10111213"
+        Dim ucScreen = Report(Sub(objData) objData.Categories("System Options").Attributes("Scheme ID").FRAMValue = FRAMValue)
+
+        Assert.Contains("Byte 0x0300 0x" & FRAMValue & vbLf & ": (Scheme ID)", FramText(ucScreen).Replace(vbLf & vbTab, ""))
+    End Sub
+
+    <Fact>
+    Public Sub AReportThatCannotBeBuiltIsReported()
+        Report(Sub(objData) objData.Categories("Displays").Attributes("Display Scroll Time").Value = "5 (s)")
+
+        Assert.Equal({"Failed To Build Report"}, mlstMessages)
+    End Sub
+
     Private Sub ClickMenu(ByVal strMenu As String, ByVal strItem As String)
         Dim mnuMenu = mfrmHost.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text.Replace("&", "") = strMenu)
         mnuMenu.DropDownItems.Cast(Of ToolStripItem).First(Function(m) m.Text.Replace("&", "") = strItem).PerformClick()
@@ -132,6 +193,21 @@ Public Class UtilitiesTests
         End Using
         Assert.StartsWith("{\rtf1", File.ReadAllText(strFile))
         Assert.Contains("Save Complete", mlstMessages)
+    End Sub
+
+    <Fact>
+    Public Sub SavingToALockedFileIsReported()
+        Dim ucScreen = Report()
+        Dim strFile = Path.Combine(mstrFolder, "report.rtf")
+
+        Using objLock As New FileStream(strFile, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
+            AnswerDialog(strFile)
+            Dim fnReplaced = AnswerMessageBox("OK")
+            ucScreen.tsMain.Items("tsbSave").PerformClick()
+            fnReplaced()
+        End Using
+
+        Assert.Equal({"Failed To Save Report"}, mlstMessages)
     End Sub
 
     ''' <summary>
@@ -189,6 +265,62 @@ Public Class UtilitiesTests
         File.Delete(Path.Combine(strTarget, "MU_NET.mdf"))
         File.Delete(Path.Combine(strTarget, "MU_NET_log.ldf"))
         Assert.False(Find(Of Button)(ucScreen, "btnLoad").Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub TheConfiguredFileInOtherLetterCaseIsAccepted()
+        Dim ucScreen = PickDatabaseFile(Path.Combine(mstrFolder, "mu_net.mdf"))
+
+        Assert.Empty(mlstMessages)
+        Assert.True(Find(Of Button)(ucScreen, "btnLoad").Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub LoadCopiesTheFilePickedNotAPathTypedAfterwards()
+        File.WriteAllText(Path.Combine(mstrFolder, "MU_NET_log.ldf"), "ldf")
+        File.WriteAllText(Path.Combine(mstrFolder, "OTHER.mdf"), "other")
+        Dim ucScreen = PickDatabaseFile(Path.Combine(mstrFolder, "MU_NET.mdf"))
+        Dim strTarget = Path.GetDirectoryName(Path.GetDirectoryName(GetType(ucLoadDatabase).Assembly.Location))
+
+        Find(Of TextBox)(ucScreen, "txtFilePathName").Text = Path.Combine(mstrFolder, "OTHER.mdf")
+        Find(Of Button)(ucScreen, "btnLoad").PerformClick()
+
+        Dim strCopied = File.ReadAllText(Path.Combine(strTarget, "MU_NET.mdf"))
+        File.Delete(Path.Combine(strTarget, "MU_NET.mdf"))
+        File.Delete(Path.Combine(strTarget, "MU_NET_log.ldf"))
+        Assert.Equal("mdf", strCopied)
+    End Sub
+
+    <Fact>
+    Public Sub AFailedCopyIsReported()
+        File.WriteAllText(Path.Combine(mstrFolder, "MU_NET_log.ldf"), "ldf")
+        Dim ucScreen = PickDatabaseFile(Path.Combine(mstrFolder, "MU_NET.mdf"))
+        Dim strTarget = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(GetType(ucLoadDatabase).Assembly.Location)), "MU_NET.mdf")
+
+        Using objLock As New FileStream(strTarget, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
+            Find(Of Button)(ucScreen, "btnLoad").PerformClick()
+        End Using
+        File.Delete(strTarget)
+
+        Assert.Equal({"Failed to Copy the Database Files. Please Retry."}, mlstMessages)
+    End Sub
+
+    <Fact>
+    Public Sub AStartupFileOfAnotherLayoutIsReportedAndLeftUnlocked()
+        Dim objData = MeterModelTests.LoggedOnData(mobjFixture)
+        Dim strStartup = Path.Combine(mstrFolder, "startup.xml")
+        File.WriteAllText(strStartup, "<splash><title>MUT</title><database><mdf>MU_NET.mdf</mdf></database></splash>")
+        Dim strFolder = Environment.CurrentDirectory
+
+        Environment.CurrentDirectory = mstrFolder
+        Try
+            Host(New ucLoadDatabase, objData)
+        Finally
+            Environment.CurrentDirectory = strFolder
+        End Try
+
+        File.Open(strStartup, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+        Assert.Equal({"Failed to Read the Database File Names From the Startup File"}, mlstMessages)
     End Sub
 
 End Class
