@@ -8,7 +8,7 @@ cd "$(dirname "$0")"
 dotnet build PrireVik.sln -v q -nologo >/dev/null
 gcc -shared -fPIC -o stubs/meter/ttyshim.so stubs/meter/ttyshim.c -ldl
 bash stubs/printer/start.sh
-BIN=016_PrireVikMUT/src/bin/Debug/net48
+BIN=src/PrireVik.MUT/bin/Debug/net48
 SQL=stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll
 ROOT=$HOME/.mut-sql
 PORT=$(sed -n 's|.*<instance>.*,\([0-9]*\)</instance>.*|\1|p' $BIN/startup.xml)
