@@ -191,7 +191,7 @@ Public Class frmMain
 
 #Region "Tools"
 
-    ' The Tools menu opens the screens (built on 012 ucBase) in the window's panel, one at a time,
+    ' The Tools menu opens the screens (built on ucBase) in the window's panel, one at a time,
     ' through ShowScreen, in the user's language.
     Private WithEvents mnuManageUsers As New ToolStripMenuItem("Manage &Users")
     Private WithEvents mnuUserOptions As New ToolStripMenuItem("User &Options")

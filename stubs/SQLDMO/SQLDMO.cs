@@ -1,5 +1,5 @@
 // Stands in for SQL-DMO (SQL Distributed Management Objects, the COM library sqldmo.dll), which cannot
-// be had here. Only the types and members that 007 clsAttachDB calls; each does its work by sending
+// be had here. Only the types and members that clsAttachDB calls; each does its work by sending
 // T-SQL or a system-procedure call to the server through System.Data.SqlClient, values as parameters.
 using System;
 using System.Collections.Generic;
@@ -156,7 +156,7 @@ namespace SQLDMO
         }
     }
 
-    /// <summary>Only the setting 007 makes; there is no service whose start mode it could change.</summary>
+    /// <summary>Only the setting clsAttachDB makes; there is no service whose start mode it could change.</summary>
     public class Registry
     {
         public bool AutostartServer { get; set; }
@@ -185,7 +185,7 @@ namespace SQLDMO
         public int GetColumnLong(int Row, int Column) => Convert.ToInt32(RowList[Row - 1][Column - 1]);
     }
 
-    /// <summary>007 creates one and uses none of its members.</summary>
+    /// <summary>clsAttachDB creates one and uses none of its members.</summary>
     public class LoginClass
     {
     }

@@ -1,5 +1,5 @@
 // Stands in for SQL Server Management Objects (Microsoft.SqlServer.Smo and Microsoft.SqlServer.ConnectionInfo),
-// whose .NET Framework build does not run under Mono. Only the types and members that 010 clsAttachDb calls;
+// whose .NET Framework build does not run under Mono. Only the types and members that clsAttachDb calls;
 // each does its work by sending T-SQL or a system-procedure call to the server through
 // System.Data.SqlClient, values as parameters.
 using System;
@@ -122,7 +122,7 @@ namespace Microsoft.SqlServer.Management.Smo
 
         /// <summary>
         /// RebuildLog (the only option here) attaches the primary file alone and the server makes a new log.
-        /// The owner is the attaching login (010 names sa, the login it attaches with), so no owner change
+        /// The owner is the attaching login (clsAttachDb names sa, the login it attaches with), so no owner change
         /// is sent.
         /// </summary>
         public void AttachDatabase(string name, StringCollection files, string owner, AttachOptions attachOptions)

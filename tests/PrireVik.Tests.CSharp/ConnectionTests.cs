@@ -11,7 +11,7 @@ using Xunit;
 namespace PrireVik.Tests
 {
     /// <summary>
-    /// clsConnection (011) on the SQL Server stand-in. The tests share one database, conn_tests, built once from
+    /// clsConnection on the SQL Server stand-in. The tests share one database, conn_tests, built once from
     /// the script below and attached; tests that write to Log use a Who of their own.
     /// </summary>
     [Collection("SQL")]

@@ -7,7 +7,7 @@ using Xunit;
 namespace PrireVik.Tests
 {
     /// <summary>
-    /// clsAttachDb (010) on the SQL Server stand-in through the SMO stand-in. Each test attaches a database
+    /// clsAttachDb on the SQL Server stand-in through the SMO stand-in. Each test attaches a database
     /// of its own from small files it builds in a folder of its own (the application's folder).
     /// </summary>
     [Collection("SQL")]

@@ -3,7 +3,7 @@ Imports System.IO
 Imports PrireVik.Database.Attach_DB
 
 ''' <summary>
-''' clsAttachDB (007) on the SQL Server stand-in through the SQL-DMO stand-in. Each test attaches a
+''' clsAttachDB on the SQL Server stand-in through the SQL-DMO stand-in. Each test attaches a
 ''' database of its own beside the fixture's MU_NET, from small files it builds in a folder of its own
 ''' (where ucLoadDatabase would copy a new database).
 ''' </summary>

@@ -3,7 +3,7 @@ Imports PrireVik.MUT.Communications
 Imports PrireVik.MUT.Meter
 
 ''' <summary>
-''' The meter jobs of 005 clsCommunications as the program runs them: one clsCommunications on the
+''' The meter jobs of clsCommunications as the program runs them: one clsCommunications on the
 ''' program's clsData, a user logged on to the SQL Server stand-in with the seeded options (COM port
 ''' aside, which names the meter stand-in's port), against the meter stand-in holding the seed's SIM4.
 ''' </summary>

@@ -4,7 +4,7 @@ Imports PrireVik.MUT.File_Services
 Imports PrireVik.MUT.Meter
 
 ''' <summary>
-''' Meter files (008 clsFile) on the program's clsData: a loaded meter saved and opened again into a
+''' Meter files (clsFile) on the program's clsData: a loaded meter saved and opened again into a
 ''' new clsData, as the File menu does, and the files it refuses.
 ''' </summary>
 <Collection("SQL")>

@@ -1,7 +1,7 @@
 Imports PrireVik.Communications.Flag
 
 ''' <summary>
-''' The flag (002) on its own against the meter stand-in: clsFlag's sign-on and access, clsFlagBase's
+''' The flag on its own against the meter stand-in: clsFlag's sign-on and access, clsFlagBase's
 ''' reads, writes, extended mode, firmware frames, sign-off and cancel, and clsMPPCFlag's MPPC calls.
 ''' </summary>
 Public Class FlagTests

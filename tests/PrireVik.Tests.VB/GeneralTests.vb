@@ -2,7 +2,7 @@ Imports PrireVik.General.Encrypt_Decrypt
 Imports PrireVik.Communications.Flag
 
 ''' <summary>
-''' The encryption of 001 and the telegram helpers of 002 that every meter and user job rests on.
+''' The encryption (clsEncDec) and the telegram helpers of the flag that every meter and user job rests on.
 ''' </summary>
 Public Class GeneralTests
 

@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports PrireVik.MUT.Usercontrol_Users
 
 ''' <summary>
-''' The Manage Users screen (009 ucManageUsers) in the program's main window, on the SQL Server
+''' The Manage Users screen (ucManageUsers) in the program's main window, on the SQL Server
 ''' stand-in. Users a test adds are named mu_... and removed again, so the seed users stay as they are.
 ''' </summary>
 <Collection("SQL")>

@@ -2,7 +2,7 @@ Imports PrireVik.MUT.Data_Services
 Imports PrireVik.MUT.Meter
 
 ''' <summary>
-''' The meter model (003) on one clsData (015), joined as the program joins them: the program's
+''' The meter model on one clsData, joined as the program joins them: the program's
 ''' clsData on the SQL Server stand-in, a user logged on, then a meter's definition loaded for its
 ''' sign-on and HW/SW bytes as clsCommunications does after reading them from the meter. The meter is
 ''' the seed's SIM4 (sign-on /LGZ5SIM4001.B01, HW bytes 0541, SW bytes 0003).

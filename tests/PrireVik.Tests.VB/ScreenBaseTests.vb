@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports PrireVik.MUT.Usercontrol_Base
 
 ''' <summary>
-''' What the base of every screen (012 ucBase) does with the meter, in the program's main window: a
+''' What the base of every screen (ucBase) does with the meter, in the program's main window: a
 ''' full download and a recall reach the program, which interrogates the meter stand-in, and the
 ''' meter's access-right words (METERALR&lt;n&gt;) lock what the user's meter access level may not change.
 ''' The seed meter grants access level 1 everything and access level 2 no maximum-demand configuration.

@@ -3,7 +3,7 @@ Imports PrireVik.General.Encrypt_Decrypt
 Imports PrireVik.MUT.RLC_SQL_Services
 
 ''' <summary>
-''' The SQL services' jobs (004 clsSQL) against the SQL Server stand-in with MU_NET.mdf built from
+''' The SQL services' jobs (clsSQL) against the SQL Server stand-in with MU_NET.mdf built from
 ''' database/MU_NET.sql. Every test uses a new clsSQL; writers work on keys of their own, so the seed
 ''' rows stay as the file gives them.
 ''' </summary>

@@ -1,7 +1,7 @@
 Imports PrireVik.General.Tools
 
 ''' <summary>
-''' The rules the meter classes rest on in 014 clsCollectionX: an unknown key gives Nothing, indexes are
+''' The rules the meter classes rest on in clsCollectionX: an unknown key gives Nothing, indexes are
 ''' 0-based in insertion order, Contains finds keys and unkeyed strings, Remove works by index and by
 ''' object.
 ''' </summary>

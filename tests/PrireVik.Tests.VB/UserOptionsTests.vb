@@ -4,7 +4,7 @@ Imports PrireVik.MUT.Usercontrol_Base
 Imports PrireVik.MUT.Usercontrol_Users
 
 ''' <summary>
-''' The User Options screen (009 ucUserOptions) and the base every screen shares (012 ucBase) in the
+''' The User Options screen (ucUserOptions) and the base every screen shares (ucBase) in the
 ''' program's main window, on the SQL Server stand-in. Each test works on a user of its own (mu_...,
 ''' with the database's default options: port 1, baud rate Automatic, sign-on delay 50, always on top
 ''' and top-left anchoring off, sticky position on) and removes it again.

@@ -5,7 +5,7 @@ Imports PrireVik.MUT.Usercontrol_Base
 Imports PrireVik.MUT.UserControl_Utilities
 
 ''' <summary>
-''' The utility screens (013) hosted in a window as the program hosts them: the report of the seed's
+''' The utility screens hosted in a window as the program hosts them: the report of the seed's
 ''' SIM4 meter (view, RTF save, print to the cups-pdf stand-in) and the load-database screen. The
 ''' screens' own dialogs are answered the way a user answers them.
 ''' </summary>
