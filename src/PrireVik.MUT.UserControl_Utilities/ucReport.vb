@@ -337,24 +337,24 @@ Public Class ucReport
                                                 Console.WriteLine("objAttribute.FRAMText:" & objAttribute.FRAMText)
                                                 Console.WriteLine("objAttribute.Detail.ConfigureData:" & objAttribute.Detail.ConfigureData)
                                                 If mblnFramMode Then
-                                                    Dim ipstr As String = ""
-                                                    Dim len As Integer = 0
+                                                    Dim strFramText As String = ""
+                                                    Dim intLength As Integer = 0
 
-                                                    ipstr = objAttribute.FRAMText
+                                                    strFramText = objAttribute.FRAMText
 
                                                     ' FRAM text longer than 50 characters is broken into
                                                     ' three lines of about a third each.
-                                                    If ipstr.Length > 50 Then
+                                                    If strFramText.Length > 50 Then
 
 
-                                                        len = ipstr.Length
+                                                        intLength = strFramText.Length
 
 
                                                         ' For 60 characters the pieces start at 0, 20 and
                                                         ' 40, each 20 long. CInt rounds the divisions when
                                                         ' the length is not a multiple of 3, and the last
                                                         ' piece takes the rest.
-                                                        ipstr = ipstr.Substring(0, CInt(len / 3)) & Environment.NewLine & ipstr.Substring(CInt(len / 3), CInt(len / 3)) & Environment.NewLine & ipstr.Substring(2 * CInt(len / 3))
+                                                        strFramText = strFramText.Substring(0, CInt(intLength / 3)) & Environment.NewLine & strFramText.Substring(CInt(intLength / 3), CInt(intLength / 3)) & Environment.NewLine & strFramText.Substring(2 * CInt(intLength / 3))
 
                                                     End If
 
@@ -364,9 +364,9 @@ Public Class ucReport
                                                     ' "Key". Aliases without "_" are translated as
                                                     ' other attributes are.
                                                     If strCategory.ToLower = "security" And objAttribute.AliasName.Contains("_") Then
-                                                        Me.addReportItem(ipstr, "(" & objAttribute.AliasName.Substring(0, objAttribute.AliasName.IndexOf("_")) & "_" & ConfigDisplayText("ucSecurity", pobjData.Culture, objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1), objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1)) & ")", True)
+                                                        Me.addReportItem(strFramText, "(" & objAttribute.AliasName.Substring(0, objAttribute.AliasName.IndexOf("_")) & "_" & ConfigDisplayText("ucSecurity", pobjData.Culture, objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1), objAttribute.AliasName.Substring(objAttribute.AliasName.IndexOf("_") + 1)) & ")", True)
                                                     Else
-                                                        Me.addReportItem(ipstr, "(" & ConfigDisplayText("attItems", pobjData.Culture, CType(objAttribute.AttributeID, String), objAttribute.AliasName) & ")", True)
+                                                        Me.addReportItem(strFramText, "(" & ConfigDisplayText("attItems", pobjData.Culture, CType(objAttribute.AttributeID, String), objAttribute.AliasName) & ")", True)
                                                     End If
                                                     ValidFilterItem = True
                                                 Else
