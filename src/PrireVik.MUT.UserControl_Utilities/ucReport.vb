@@ -727,8 +727,6 @@ Public Class ucReport
 
     Private Sub saveReport(ByVal strFile As String)
 
-        Dim objSaveFile As New Object
-
         Me.rtfReport.SaveFile(strFile)
 
     End Sub
@@ -761,7 +759,7 @@ Public Class ucReport
         If e.Button = Windows.Forms.MouseButtons.Right Then
             ' A right-click toggles the mode button at the click position, but only for access
             ' level 99 or in config mode. Any other click hides it.
-            If pobjData.User.AccessLevel = 99 Or pobjData.ConfigMode Then ' limit visibility here.
+            If pobjData.User.AccessLevel = clsUser.enAccessLevels.SuperUser_AL Or pobjData.ConfigMode Then ' limit visibility here.
                 If Me.cmdMode.Visible Then
                     Me.cmdMode.Hide()
                 Else
