@@ -250,7 +250,7 @@ Public Class clsAttachDB
 
             Catch ex As Exception
                 Console.WriteLine("StartSQL:" & ex.Message)
-                If ex.Message.ToString.Contains("An instance of the service is already running.") Then
+                If ex.Message.Contains("An instance of the service is already running.") Then
                     Return True
                 End If
                 Console.WriteLine(ex.Message)
@@ -285,7 +285,7 @@ Public Class clsAttachDB
 
         Catch ex As Exception
             mstrErrorMessage = "DatabaseFound:Error Checking If Database " & mstrDatabaseName & " Is Attached" & _
-            CRLF & ex.Message.ToString
+            CRLF & ex.Message
             Console.WriteLine("Database Found " + mstrErrorMessage)
             Return False
         Finally
@@ -320,7 +320,7 @@ Public Class clsAttachDB
 
         Catch ex As Exception
             mstrErrorMessage = "DatabasePath:Error Retrieving Database " & strDatabaseName & " Path" & _
-            CRLF & ex.Message.ToString
+            CRLF & ex.Message
             Console.WriteLine("Database Path " & mstrErrorMessage)
             Return False
         Finally
@@ -334,9 +334,6 @@ Public Class clsAttachDB
     Private Function MoveFile() As Boolean
         Dim strDBPath As String
         Dim strSQLLogPath As String
-
-        Dim newDbFileName As String
-        Dim newLogFileName As String
 
         RaiseEvent CurrentActivity("Copying Database To SQL Directory")
 
@@ -364,8 +361,7 @@ Public Class clsAttachDB
                     ' plus .mdf. RenameFile keeps the file in the same folder. A second run within
                     ' the same minute finds the archive name taken, and the error is reported as
                     ' MoveFile1.
-                    Dim CurrentTime As Date = Now
-                    Dim curDateTimeString As String = Format(CurrentTime, "yyyy-MM-dd-HH-mm")
+                    Dim curDateTimeString As String = Format(Now, "yyyy-MM-dd-HH-mm")
                     ' The old file is renamed before the new one is moved in, because File.Move
                     ' fails if the destination exists.
                     If File.Exists(strDBPath) Then
@@ -449,7 +445,7 @@ Public Class clsAttachDB
             End If
 
             If strAttachReturn <> Nothing Then
-                Console.WriteLine("strAttachReturn:" + strAttachReturn.ToString)
+                Console.WriteLine("strAttachReturn:" + strAttachReturn)
             End If
 
             ' The returned text is only logged. Success is judged by whether the database now
