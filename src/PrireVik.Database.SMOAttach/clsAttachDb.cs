@@ -203,10 +203,10 @@ namespace PrireVik.Database.SMOAttach
 				{
 					string strFilePath=System.IO.Path.GetDirectoryName(strFileName);
 					string strDateTime=DateTime.Now.ToString("MM-dd-yyyy HH-mm-ss ");
-					string strFilePathAndName=System.IO.Path.GetFileName(strFileName);
+					string strBackupFileName=System.IO.Path.GetFileName(strFileName);
 					
-					strFilePathAndName=strDateTime + strFilePathAndName;
-					string strAbsoluteDestFile=strFilePath + @"\" + strFilePathAndName;
+					strBackupFileName=strDateTime + strBackupFileName;
+					string strAbsoluteDestFile=strFilePath + @"\" + strBackupFileName;
 
 					//Move the data file to single data file location
                     //Note:if flag = true the files will be moved to SQL server data directory
@@ -224,7 +224,7 @@ namespace PrireVik.Database.SMOAttach
 						if(!System.IO.Directory.Exists(AppDirPath + @"\BACKUP\"))
 							System.IO.Directory.CreateDirectory(AppDirPath + @"\BACKUP\");
 
-						strAbsoluteDestFile=AppDirPath + @"\BACKUP\" + strFilePathAndName;
+						strAbsoluteDestFile=AppDirPath + @"\BACKUP\" + strBackupFileName;
 						File.Copy(strFileName,strAbsoluteDestFile);
 					}
 
