@@ -669,12 +669,12 @@ namespace PrireVik.Database.SQL_DB_Connector
                     tmpCommand = null;
                 }
             }
-            catch (Exception ex2)
+            catch (Exception ex)
             {
-                System.Diagnostics.Trace.WriteLine(ex2);
+                System.Diagnostics.Trace.WriteLine(ex);
                 // The error is returned rather than thrown, so callers must check for a non-null
                 // result. In that case the Exit trace is skipped.
-                return ex2;
+                return ex;
             }
             finally
             {
@@ -1828,7 +1828,7 @@ namespace PrireVik.Database.SQL_DB_Connector
         }
         #endregion
 
-        #region Realistic Support Methods
+        #region Command Support Methods
         //===================================
         // This step is where the script setups up all the Command parameters and property info
         //===================================
