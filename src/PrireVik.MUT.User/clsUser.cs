@@ -52,11 +52,11 @@ namespace PrireVik.MUT.User
 			System.Data.DataRow objDrUserFile = null;
 			General.Encrypt_Decrypt.clsEncDec objEncDecrypt = null;
 
-			int intUserLevel = new int();
-			int intUserAccessLevel = new int();
+			int intUserLevel = 0;
+			int intUserAccessLevel = 0;
 			bool blnRetVal = false;
 			string strMessage = null;
-			string strRetval = "";
+			string strDbUserName = "";
 
 			strMessage = "ReadUsersFile:";
 
@@ -83,44 +83,42 @@ namespace PrireVik.MUT.User
 						objDtUsers = objDsUsers.Tables[0];
 
 						//remove all users except admin,dev and loggedon user
-						foreach ( object Row in objDtUsers.Rows) {
-                            DataRow objDrUser1 = (DataRow)Row;
-							strRetval = objDrUser1["UserName"].ToString();
-							if (((strRetval.ToLower() == "developer") | (strRetval.ToLower() == "admin") || (strRetval.ToLower() == mstrUserName.ToLower())))
+						foreach (DataRow objDrUser1 in objDtUsers.Rows) {
+							strDbUserName = objDrUser1["UserName"].ToString();
+							if (((strDbUserName.ToLower() == "developer") | (strDbUserName.ToLower() == "admin") || (strDbUserName.ToLower() == mstrUserName.ToLower())))
 							{
-								Console.WriteLine("Leave:" + strRetval);
+								Console.WriteLine("Leave:" + strDbUserName);
 							}
 							else
 							{
-								if (DeleteUser(strRetval)){
+								if (DeleteUser(strDbUserName)){
 								}
 							}
 
 						}
 						blnRetVal = true;
 						//now add users from xml file
-						foreach ( object Row in objDtUserFile.Rows) {
-                            DataRow objDrUserFile1 = (DataRow)Row;
+						foreach (DataRow objDrUserFile1 in objDtUserFile.Rows) {
 							if (((objDrUserFile1["username"].ToString().ToLower() == "developer") | (objDrUserFile1["username"].ToString().ToLower() == "admin") || (objDrUserFile1["username"].ToString().ToLower() == mstrUserName.ToLower())))
 							{
 								Console.WriteLine("Leave:" + mstrUserName);
 							}
 							else
 							{
-								string setLevel1 = objDrUserFile1["levelname"].ToString().ToLower();
-								switch (setLevel1)
+								string strLevelName = objDrUserFile1["levelname"].ToString().ToLower();
+								switch (strLevelName)
 								{
 									case "omnipotence":
-										intUserLevel = 99;
+										intUserLevel = (int)enAccessLevels.Omnipotance_al;
 										break;
 									case "level 3":
-										intUserLevel = 3;
+										intUserLevel = (int)enAccessLevels.Level3_al;
 										break;
 									case "level 2":
-										intUserLevel = 2;
+										intUserLevel = (int)enAccessLevels.Level2_al;
 										break;
 									case "level 1":
-										intUserLevel = 1;
+										intUserLevel = (int)enAccessLevels.Level1_al;
 										break;
 									default:
 										intUserLevel = 0;
@@ -407,22 +405,20 @@ namespace PrireVik.MUT.User
 
 				objDrOption = objDsOptions.Tables[0].Rows[0];
 
-				clsUserOptions objOption = mobjUserOptions;
-				objOption.AlwaysOnTop = Conversions.ToBoolean(objDrOption["Always On Top"]);
-				objOption.InfoTips = Conversions.ToBoolean(objDrOption["InfoTips"]);
-				objOption.InfoTipStyle = Conversions.ToShort(objDrOption["Infotip Style"]);
-				objOption.InfoTipForeColour = Conversions.ToInteger(objDrOption["Infotip Fore Colour"]);
-				objOption.InfoTipBackColour = Conversions.ToInteger(objDrOption["Infotip Back Colour"]);
-				objOption.CommPort = Conversions.ToShort(objDrOption["COMM Port"]);
-				objOption.BaudRate = Conversions.ToShort(objDrOption["Baud Rate"]);
-				objOption.FlagPassword = objDrOption["Flag Password"].ToString();
-				objOption.SignOnDelay = Conversions.ToInteger(objDrOption["Sign On Delay"]);
-				objOption.UseTopLeftAnchoring = Conversions.ToBoolean(objDrOption["Use Top Left Anchoring"]);
-				objOption.DateFormat = objDrOption["Date Format"].ToString();
-				objOption.TimeFormat = objDrOption["Time Format"].ToString();
-				objOption.StickyWindowPosition = Conversions.ToBoolean(objDrOption["Sticky Window Position"]);
-				objOption.Modified = false;
-				objOption = null;
+				mobjUserOptions.AlwaysOnTop = Conversions.ToBoolean(objDrOption["Always On Top"]);
+				mobjUserOptions.InfoTips = Conversions.ToBoolean(objDrOption["InfoTips"]);
+				mobjUserOptions.InfoTipStyle = Conversions.ToShort(objDrOption["Infotip Style"]);
+				mobjUserOptions.InfoTipForeColour = Conversions.ToInteger(objDrOption["Infotip Fore Colour"]);
+				mobjUserOptions.InfoTipBackColour = Conversions.ToInteger(objDrOption["Infotip Back Colour"]);
+				mobjUserOptions.CommPort = Conversions.ToShort(objDrOption["COMM Port"]);
+				mobjUserOptions.BaudRate = Conversions.ToShort(objDrOption["Baud Rate"]);
+				mobjUserOptions.FlagPassword = objDrOption["Flag Password"].ToString();
+				mobjUserOptions.SignOnDelay = Conversions.ToInteger(objDrOption["Sign On Delay"]);
+				mobjUserOptions.UseTopLeftAnchoring = Conversions.ToBoolean(objDrOption["Use Top Left Anchoring"]);
+				mobjUserOptions.DateFormat = objDrOption["Date Format"].ToString();
+				mobjUserOptions.TimeFormat = objDrOption["Time Format"].ToString();
+				mobjUserOptions.StickyWindowPosition = Conversions.ToBoolean(objDrOption["Sticky Window Position"]);
+				mobjUserOptions.Modified = false;
 				mblnOptionsFetched = true;
 				blnRetVal = true;
 
@@ -454,18 +450,16 @@ namespace PrireVik.MUT.User
 
 				objDrFormValues = objDsFormValues.Tables[0].Rows[0];
 
-				clsFormValues objFormValues = mobjFormValues;
-				objFormValues.MainLeft = Conversions.ToInteger(objDrFormValues["main left"]);
-				objFormValues.MainTop = Conversions.ToInteger(objDrFormValues["main top"]);
-				objFormValues.IOLeft = Conversions.ToInteger(objDrFormValues["io left"]);
-				objFormValues.IOTop = Conversions.ToInteger(objDrFormValues["io top"]);
-				objFormValues.ObjectLeft = Conversions.ToInteger(objDrFormValues["object left"]);
-				objFormValues.ObjectTop = Conversions.ToInteger(objDrFormValues["object top"]);
-				objFormValues.CbmPath = objDrFormValues["cbm path"].ToString();
-				objFormValues.MucPath = objDrFormValues["muc path"].ToString();
-				objFormValues.RecentFiles = objDrFormValues["Recent Files"].ToString();
-				objFormValues.Modified = false;
-				objFormValues = null;
+				mobjFormValues.MainLeft = Conversions.ToInteger(objDrFormValues["main left"]);
+				mobjFormValues.MainTop = Conversions.ToInteger(objDrFormValues["main top"]);
+				mobjFormValues.IOLeft = Conversions.ToInteger(objDrFormValues["io left"]);
+				mobjFormValues.IOTop = Conversions.ToInteger(objDrFormValues["io top"]);
+				mobjFormValues.ObjectLeft = Conversions.ToInteger(objDrFormValues["object left"]);
+				mobjFormValues.ObjectTop = Conversions.ToInteger(objDrFormValues["object top"]);
+				mobjFormValues.CbmPath = objDrFormValues["cbm path"].ToString();
+				mobjFormValues.MucPath = objDrFormValues["muc path"].ToString();
+				mobjFormValues.RecentFiles = objDrFormValues["Recent Files"].ToString();
+				mobjFormValues.Modified = false;
 				return true;
 
 			}
