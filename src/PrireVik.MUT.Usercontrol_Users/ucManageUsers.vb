@@ -182,18 +182,18 @@ Public Class ucManageUsers
     End Sub
 
     Private Sub tsbExport_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsbExport.Click
-        Dim ofdImport As SaveFileDialog
+        Dim sfdExport As SaveFileDialog
         Dim path As String = ""
         Dim msg As String = ""
 
         Try
-            ofdImport = New SaveFileDialog()
+            sfdExport = New SaveFileDialog()
             RaiseShowMessage(ConfigDisplayText("ucManageUsers", _
                                               pstrCulture, _
                                               "msgUserExport", _
                                               "Exporting Users"))
 
-            With ofdImport
+            With sfdExport
                 .Filter = "xml files (.xml)|*.xml"
                 .InitialDirectory = My.Application.Info.DirectoryPath
                 pmsgResult = .ShowDialog
@@ -237,7 +237,7 @@ Public Class ucManageUsers
             pmsgResult = MessageBox.Show(msg, _
                                          pstrGuiText)
             RaiseTopMost()
-            ofdImport = Nothing
+            sfdExport = Nothing
         End Try
     End Sub
 
@@ -485,7 +485,7 @@ Public Class ucManageUsers
                 intUserLevel = Me.cmbLevel.SelectedIndex + 1
 
                 If intUserLevel = Me.cmbLevel.Items.Count And pobjData.User.Developer Then
-                    intUserLevel = 99
+                    intUserLevel = clsUser.enAccessLevels.SuperUser_AL
                 End If
 
                 intAccessLevel = CType(Me.cmbAccessLevel.Text.Substring(Me.cmbAccessLevel.Text.Length - 1, 1), Integer)
@@ -523,7 +523,7 @@ Public Class ucManageUsers
     Private Sub enableControls()
         Dim blnModify As Boolean
 
-        blnModify = pobjData.User.AccessLevel > 2
+        blnModify = pobjData.User.AccessLevel > clsUser.enAccessLevels.Operator_R_W
 
         Select Case menEnableMode
             Case enEnableModes.Default_em
