@@ -51,11 +51,7 @@ Public Class clsCategories
 	End Function
 	
 	Private Sub timestamp(Optional ByVal strMessage As String = "")
-		Dim stv1, stv2, stv3 As String
-		stv1 = ">>"
-		stv2 = My.Computer.Clock.LocalTime.ToLongTimeString
-		stv3 = " "
-		Console.Write(stv1 & stv2 & stv3 & My.Computer.Clock.LocalTime.Millisecond)
+		Console.Write(">>" & My.Computer.Clock.LocalTime.ToLongTimeString & " " & My.Computer.Clock.LocalTime.Millisecond)
 		Console.WriteLine("   " + strMessage)
 	End Sub
 	
@@ -232,7 +228,7 @@ Public Class clsCategories
 		Dim objAttribute As clsAttribute
 		Dim objItem As clsCategory = Nothing
 		Dim strValue As String
-		Dim strMinor As String
+		Dim strCategory As String
 		Dim strHWOption As String
 		
 		strValue = ""
@@ -250,25 +246,25 @@ Public Class clsCategories
 						' Rows not supported under the current hardware create neither a category
 						' nor an attribute.
 						If CBool(objRow("Supported Under Current HW")) Then
-							strMinor = objRow("Category Name").ToString.Trim
-							Console.WriteLine(strMinor)
+							strCategory = objRow("Category Name").ToString.Trim
+							Console.WriteLine(strCategory)
 							' A new category takes Supported from the first row seen for it, and
 							' config mode forces it True. Later rows for that category do not
 							' change it.
-							If colItems.Contains(strMinor) Then
-								objItem = colItems.Item(strMinor)
+							If colItems.Contains(strCategory) Then
+								objItem = colItems.Item(strCategory)
 							Else
 								objItem = New clsCategory
-								objItem.Name = strMinor
+								objItem.Name = strCategory
 								objItem.Supported = CBool(objRow("Supported Under Current SW")) Or mblnConfigMode
-								colItems.Add(objItem, strMinor)
+								colItems.Add(objItem, strCategory)
 							End If
 							
 							' In the config options category the value is Enabled or Disabled,
 							' depending on whether the attribute name is in
 							' colAvailableConfigAttributes. The database default is not used
 							' there. The category name is compared trimmed and lower-cased.
-							If strMinor.ToLower = "config options" Then
+							If strCategory.ToLower = "config options" Then
 								Console.Write(objRow("Attribute").ToString & "1")
 								If colAvailableConfigAttributes.Contains(objRow("Attribute").ToString) Then
 									Console.Write(objRow("Attribute").ToString & "2")
@@ -410,7 +406,7 @@ Public Class clsCategories
 							' The row is added only when the last character of Hardware contains
 							' the row's Minor HW Option. For example, hardware ending in "B"
 							' matches option "B".
-							If objMeter.Hardware.ToString.Substring(objMeter.Hardware.Length - 1).Contains(objRow("Minor HW Option").ToString) Then
+							If objMeter.Hardware.Substring(objMeter.Hardware.Length - 1).Contains(objRow("Minor HW Option").ToString) Then
 								objAttributes.Add(objRow("Attribute").ToString, objRow("Default Value").ToString, objRow("Default FRAM Value").ToString, objRow("Address").ToString, CInt(objRow("Length")), CLng(objRow("Bit Mask")), CLng(objRow("Min Value")), CLng(objRow("Max Value")), CBool(objRow("Read At Sign On")), 0, "", True, False, CBool(objRow("Swap Bytes")), CBool(objRow("InvertBitMask")), CBool(objRow("ConfigureData")), CInt(objRow("Attribute ID")))
 							End If
 						Else
@@ -550,65 +546,65 @@ Public Class clsCategories
 		Dim intAddr As Integer = -1
 		Dim intCnt As Integer
 		Dim intCnt2 As Integer
-		Dim astrAddress() As String
+		Dim astrRunCategory() As String
 		Dim astrAttributes() As String
-		Dim alkup() As String
+		Dim astrRunAttributes() As String
 		Dim intCntAddr As Integer
-		Dim objAttributes As clsAttribute
+		Dim objAttribute As clsAttribute
 		Dim objItem As clsCategory
 		Dim strCategory As String
 		Dim strAttribute As String
 		Dim strXR As String
 		Dim strAddr As String = ""
 		
-		ReDim alkup(2000)
-		ReDim astrAddress(2000)
+		ReDim astrRunAttributes(2000)
+		ReDim astrRunCategory(2000)
 		Try
 			intCntAddr = 0
 			For Each objItem In colItems
-				strAttribute = objItem.Name
-				For Each objAttributes In objItem.Attributes.Items
-					With objAttributes
-						strCategory = .Name.ToString
+				strCategory = objItem.Name
+				For Each objAttribute In objItem.Attributes.Items
+					With objAttribute
+						strAttribute = .Name.ToString
 						' The address is parsed as hex, so "1A" gives 26.
 						If (intAddr <> CInt("&H" & .Detail.Address.Trim)) Then
 							intCntAddr = intCntAddr + 1
 							' Records the category where the run began. Every name in the run is
 							' later looked up in that category.
-							astrAddress(intCntAddr) = strAttribute
+							astrRunCategory(intCntAddr) = strCategory
 							intAddr = CInt("&H" & .Detail.Address.Trim)
 						End If
-						If alkup(intCntAddr) Is Nothing Then
-							alkup(intCntAddr) = ""
+						If astrRunAttributes(intCntAddr) Is Nothing Then
+							astrRunAttributes(intCntAddr) = ""
 						End If
-						alkup(intCntAddr) = alkup(intCntAddr) & strCategory & ","
+						astrRunAttributes(intCntAddr) = astrRunAttributes(intCntAddr) & strAttribute & ","
 					End With
-				Next objAttributes
+				Next objAttribute
 			Next objItem
 			
 			For intCnt = 1 To intCntAddr
-				objItem = colItems.Item(astrAddress(intCnt))
+				objItem = colItems.Item(astrRunCategory(intCnt))
 				' Every name ends with a comma, so Split leaves a trailing empty element, which
 				' the loop bound skips. For example, "A,B,C," gives four parts and the loop covers
 				' indexes 0 to 2.
-				astrAttributes = alkup(intCnt).Split(","c)
+				astrAttributes = astrRunAttributes(intCnt).Split(","c)
 				For intCnt2 = 0 To astrAttributes.GetUpperBound(0) - 1
-					objAttributes = objItem.Attributes.Item(astrAttributes(intCnt2))
-					strXR = alkup(intCnt)
+					objAttribute = objItem.Attributes.Item(astrAttributes(intCnt2))
+					strXR = astrRunAttributes(intCnt)
 					' Removing ",B," from ",A,B,C," leaves ",A,C,", so "A,C," once its leading comma
 					' goes, and the trim below gives "A,C". A single-name run leaves "", which is
 					' not trimmed.
 					strXR = Mid(Replace("," & strXR, "," & astrAttributes(intCnt2) & ",", ","), 2)
 					If (strXR.Length > 1) Then strXR = strXR.Substring(0, strXR.Length - 1)
-					objAttributes.Detail.MatchingAttributes = strXR
-					Console.WriteLine("(" & objAttributes.Value & "):" & objAttributes.Name)
+					objAttribute.Detail.MatchingAttributes = strXR
+					Console.WriteLine("(" & objAttribute.Value & "):" & objAttribute.Name)
 				Next
 			Next
 		Catch ex As Exception
 			Console.WriteLine("BuildAttributeCrossReference " + ex.Message.ToString)
 		Finally
 			objItem = Nothing
-			objAttributes = Nothing
+			objAttribute = Nothing
 		End Try
 	End Sub
 

@@ -393,9 +393,9 @@ Public Class clsMeterInformation
                                         Optional ByVal blnRetrieveSignOnOnly As Boolean = False) _
                                         As Boolean
         Dim oRow As DataRow
-        Dim dtResults1 As DataSet
-        Dim dtResults2 As DataSet
-        Dim strMinor As String = ""
+        Dim dsHWVariants As DataSet
+        Dim dsSWVariants As DataSet
+        Dim strLookupSignOn As String = ""
         Dim oDataReader As Object
         Try
 
@@ -414,21 +414,21 @@ Public Class clsMeterInformation
                     strSignOn = strSignOn.Substring(5)
                 End If
             End If
-            strMinor = strSignOn
+            strLookupSignOn = strSignOn
             If mblnMeterLG_Type Then
                 ' Characters 1, 4 and 6 are replaced with "x" for the lookup only, so "ABCDEFG"
                 ' becomes "AxCDxFx". The sign-on needs at least seven characters here. The stored
                 ' sign-on stays unmasked.
-                strMinor = strMinor.Remove(1, 1).Insert(1, "x").Remove(4, 1).Insert(4, "x").Remove(6, 1).Insert(6, "x")
-                Console.WriteLine("RefreshMeterInfo:" & strMinor)
+                strLookupSignOn = strLookupSignOn.Remove(1, 1).Insert(1, "x").Remove(4, 1).Insert(4, "x").Remove(6, 1).Insert(6, "x")
+                Console.WriteLine("RefreshMeterInfo:" & strLookupSignOn)
             End If
 
-            dtResults1 = mobjSql.MeterOptionsGetMeterHWVariants(strMinor, strHWBytes)
-            dtResults2 = mobjSql.MeterOptionsGetMeterSWVariants(strMinor, strSWBytes)
+            dsHWVariants = mobjSql.MeterOptionsGetMeterHWVariants(strLookupSignOn, strHWBytes)
+            dsSWVariants = mobjSql.MeterOptionsGetMeterSWVariants(strLookupSignOn, strSWBytes)
             ' Both result sets must hold a table. If either query returns no table, nothing is
             ' copied and the SQL object's error is reported.
-            If dtResults1.Tables.Count > 0 And dtResults2.Tables.Count > 0 Then
-                With dtResults1.Tables(0)
+            If dsHWVariants.Tables.Count > 0 And dsSWVariants.Tables.Count > 0 Then
+                With dsHWVariants.Tables(0)
                     If .Rows.Count > 0 Then
                         If blnRetrieveSignOnOnly Then
                             mintCompareMeterFamilyID = .Rows(0)("Meter Family ID")
@@ -504,7 +504,7 @@ Public Class clsMeterInformation
                     End If
                 End With
                 If Not blnRetrieveSignOnOnly Then
-                    With dtResults2.Tables(0)
+                    With dsSWVariants.Tables(0)
                         mcolConfigAttributes.Clear()
                         mstrSoftwareDescription = ""
                         For Each oRow In .Rows
@@ -551,8 +551,8 @@ Public Class clsMeterInformation
             ' Runs on every path, including failures, so the main hardware string is always
             ' logged.
             Console.WriteLine(mstrHardware)
-            dtResults1 = Nothing
-            dtResults2 = Nothing
+            dsHWVariants = Nothing
+            dsSWVariants = Nothing
             oRow = Nothing
         End Try
     End Function
