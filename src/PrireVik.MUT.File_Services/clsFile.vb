@@ -150,11 +150,11 @@ Public Class clsFile
 
         Dim strData As String
 
-        Dim intCheckSum As String
+        Dim strCheckSum As String
 
         strData = ""
 
-        intCheckSum = ""
+        strCheckSum = ""
 
         Try
 
@@ -172,13 +172,13 @@ Public Class clsFile
 
                     If writeData(objData, strData) Then
                         If objData.ConfigMode Then
-                            intCheckSum = padHex(checkSum(strData), 4)
-                            If intCheckSum = "0000" Then
+                            strCheckSum = padHex(checkSum(strData), 4)
+                            If strCheckSum = "0000" Then
                                 mstrErrorDescription = "Error Calculating Checksum. Please Check Configuration Attributes"
                                 .Dispose()
                                 Return False
                             Else
-                                strData = strData & CRLF & "Checksum 0x" & intCheckSum
+                                strData = strData & CRLF & "Checksum 0x" & strCheckSum
                             End If
                         Else
                             If objData.FileEncrypt = True Then
@@ -327,9 +327,9 @@ Public Class clsFile
 
         Dim strSWBytes As String
 
-        Dim strUPConfig As String = ""
+        Dim strHWBytesAddress As String = ""
 
-        Dim strHWConfig As String = ""
+        Dim strSWBytesAddress As String = ""
 
         Dim strALR1 As String = ""
 
@@ -341,9 +341,9 @@ Public Class clsFile
 
         Dim blnMiscOptions As Boolean
 
-        Dim blnAliasName As Boolean
+        Dim blnAttributeBlock As Boolean
 
-        Dim blnSupported As Boolean
+        Dim blnData As Boolean
 
         Dim blnAttributes As Boolean
 
@@ -477,7 +477,7 @@ Public Class clsFile
                 Console.WriteLine("ReadData:" & strLGSignon)
             End If
 
-            If Not objData.SQL.GetConfigBytesAddressInfo(strLGSignon, strUPConfig, strHWConfig, blnRLCType, intHWByteLen, intSWByteLen) Then
+            If Not objData.SQL.GetConfigBytesAddressInfo(strLGSignon, strHWBytesAddress, strSWBytesAddress, blnRLCType, intHWByteLen, intSWByteLen) Then
                 mstrErrorDescription = objData.SQL.CurrentError
                 Return False
             End If
@@ -592,11 +592,11 @@ Public Class clsFile
                 End If
 
                 If colData(intIndex).ToString.Contains("EndData") Then
-                    blnSupported = False
+                    blnData = False
                 End If
 
                 If colData(intIndex).ToString.Contains("EndAttributeBlock") Then
-                    blnAliasName = False
+                    blnAttributeBlock = False
                 End If
 
                 If blnAttributes Then
@@ -611,14 +611,14 @@ Public Class clsFile
                     End If
                 End If
 
-                If blnSupported Then
+                If blnData Then
 
                     RaiseEvent Progress()
 
                     If blnMiscOptions Then
                         addMiscOptionsFRAMData(colData(intIndex).ToString, objData.MiscAttributes)
                     Else
-                        If blnAliasName Then
+                        If blnAttributeBlock Then
                             If strFRAMData = "" Then
                                 strFRAMData = colData(intIndex).ToString
                             Else
@@ -643,11 +643,11 @@ Public Class clsFile
 
 
                 If colData(intIndex).ToString.Contains("BeginData") Then
-                    blnSupported = True
+                    blnData = True
                 End If
 
                 If colData(intIndex).ToString.Contains("BeginAttributeBlock") Then
-                    blnAliasName = True
+                    blnAttributeBlock = True
                 End If
 
             Next
