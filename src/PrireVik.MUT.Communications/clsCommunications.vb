@@ -185,7 +185,7 @@ Public Class clsCommunications
         strALR4aBytes = ""
 
         Dim strSignOn As String = ""
-        Dim strSignOnBytes As String = ""
+        Dim strHWBytes As String = ""
         Dim strSWBytes As String = ""
 
         Dim bln_RLCType As Boolean
@@ -218,7 +218,7 @@ Public Class clsCommunications
             If Not SetMeterAcessLevel(strSignOnReply, True, bln_RLCType) Then Return False
 
             '   Get the HW/SW bytes
-            If Not ReadHWAndSWBytes(strSignOnReply, bln_RLCType, strSignOnBytes, strSWBytes, True) Then Return False
+            If Not ReadHWAndSWBytes(strSignOnReply, bln_RLCType, strHWBytes, strSWBytes, True) Then Return False
 
 
             '   Read the active security access levels
@@ -226,7 +226,7 @@ Public Class clsCommunications
                     blnALR4aActive, strALR1Bytes, strALR1aBytes, strALR2Bytes, strALR2aBytes, strALR3Bytes, strALR3aBytes, strALR4Bytes, strALR4aBytes) Then Return False
 
             '   Refresh the meter instance with the new sign on information
-            If Not Data.Meter.RefreshMeterInfo(strSignOnReply, strSignOnBytes, strSWBytes, True) Then
+            If Not Data.Meter.RefreshMeterInfo(strSignOnReply, strHWBytes, strSWBytes, True) Then
 
                 ' aborted due to different meter.
                 mobjFlag.SignOff()
@@ -364,9 +364,9 @@ Public Class clsCommunications
         Dim strSignOnReply As String = ""
         Dim strRawSignOnReply As String = ""
 
-        Dim strSignOnBytes As String = ""
+        Dim strHWBytes As String = ""
         Dim strSignOn As String = ""
-        Dim strSignOnBytes1 As String = ""
+        Dim strSWBytes As String = ""
         Dim bln_RLCType As Boolean
         Dim lngAttributeCount As Integer
         Dim lngAttributeLoop As Integer
@@ -386,8 +386,8 @@ Public Class clsCommunications
         Dim strBuffer As String = ""
 
 
-        strSignOnBytes = ""
-        strSignOnBytes1 = ""
+        strHWBytes = ""
+        strSWBytes = ""
         strSignOn = ""
         bln_RLCType = False
         blnConfigureIsRequired = False
@@ -415,7 +415,7 @@ Public Class clsCommunications
 
             '   Get the HW/SW bytes
 
-            If Not ReadHWAndSWBytes(strSignOnReply, bln_RLCType, strSignOnBytes, strSignOnBytes1, blnAutoSignOff) Then Return False
+            If Not ReadHWAndSWBytes(strSignOnReply, bln_RLCType, strHWBytes, strSWBytes, blnAutoSignOff) Then Return False
             '*******************************************************************************************************************************
 
             '   Read the active security access levels
@@ -429,7 +429,7 @@ Public Class clsCommunications
 
             '   Check to see if the active op security access levels are the same as those on the connected meter
             '   if not leave w/ error, dont configure any options. Config options is ALL or notta.
-            If Not CheckMeterHWSWCompatibility(strRawSignOnReply, strSignOnReply, bln_RLCType, strSignOnBytes, strSignOnBytes1) Then Return False
+            If Not CheckMeterHWSWCompatibility(strRawSignOnReply, strSignOnReply, bln_RLCType, strHWBytes, strSWBytes) Then Return False
             '*******************************************************************************************************************************
 
             If Not mobjData.ConfigMode Then
@@ -1493,7 +1493,7 @@ Public Class clsCommunications
     ''' </summary>
     Public Function ReadDataWithAck(ByVal strReadCommand As String, ByRef strReturnData As String, ByVal ReadAttempts As Integer, Optional ByVal strReadParameter As String = " ") As Boolean
         Dim strSignOnReply As String = ""
-        Dim strSignByOn As String = ""
+        Dim strSignOnResponse As String = ""
         Try
             With mobjFlag
                 ' These flags are set on the shared mobjFlag and remain after this call, so
@@ -1504,7 +1504,7 @@ Public Class clsCommunications
                 '#--------------------------------------------------
                 '# Sign-On to the meter
                 '#--------------------------------------------------
-                If Not .SignOn(strSignOnReply, strSignByOn, False) Then
+                If Not .SignOn(strSignOnReply, strSignOnResponse, False) Then
                     '===========================
                     mstrErrorDescription = FormatSignOnError(.ErrorObj.Description, mobjFlag.ErrorObj.Source)
                     mobjFlag.SignOff()
@@ -1540,7 +1540,7 @@ Public Class clsCommunications
     ''' </summary>
     Public Function SendUnformattedReadCommand(ByVal strCommand As String, ByVal intLength As Integer, ByRef strBuffer As String) As Boolean
         Dim strSignOnReply As String = ""
-        Dim strSignByOn As String = ""
+        Dim strSignOnResponse As String = ""
         Try
             With mobjFlag
                 .DontCheckSignOnResponseLength = True
@@ -1549,7 +1549,7 @@ Public Class clsCommunications
                 '#--------------------------------------------------
                 '# Sign-On to the meter
                 '#--------------------------------------------------
-                If Not .SignOn(strSignOnReply, strSignByOn, True) Then
+                If Not .SignOn(strSignOnReply, strSignOnResponse, True) Then
                     '===========================
                     mstrErrorDescription = FormatSignOnError(.ErrorObj.Description, mobjFlag.ErrorObj.Source)
                     mobjFlag.SignOff()
@@ -1576,7 +1576,7 @@ Public Class clsCommunications
 
     Public Function SendFormattedReadCommand(ByVal strCommand As String, ByRef strBuffer As String, Optional ByVal strCommandParameter As String = "") As Boolean
         Dim strSignOnReply As String = ""
-        Dim strSignByOn As String = ""
+        Dim strSignOnResponse As String = ""
         Try
             With mobjFlag
                 ' This is the only entry point here that leaves sign-on response length
@@ -1588,7 +1588,7 @@ Public Class clsCommunications
                 '#--------------------------------------------------
                 '# Sign-On to the meter
                 '#--------------------------------------------------
-                If Not .SignOn(strSignOnReply, strSignByOn, True) Then
+                If Not .SignOn(strSignOnReply, strSignOnResponse, True) Then
                     '===========================
                     mstrErrorDescription = FormatSignOnError(.ErrorObj.Description, mobjFlag.ErrorObj.Source)
                     mobjFlag.SignOff()
@@ -1625,7 +1625,7 @@ Public Class clsCommunications
     Public Function SendFormattedWriteCommand(ByVal strCommand As String, ByVal strCommandParameter As String, Optional ByVal blnCompare As Boolean = False, Optional ByVal blnSignOff As Boolean = False) As Boolean
 
         Dim strSignOnReply As String = ""
-        Dim strSignByOn As String = ""
+        Dim strSignOnResponse As String = ""
 
         Try
             '#-------------------------------------------------
@@ -1775,14 +1775,14 @@ Public Class clsCommunications
         Dim strByteData As String = ""
         Dim strHWBytes As String = ""
         Dim strSignOn As String
-        Dim SignOnRespose As String
+        Dim strRawSignOnReply As String
         Dim strAddress As String
         Dim strSWBytes As String = ""
 
         ' default set
         strBuffer = ""
         strSignOn = ""
-        SignOnRespose = ""
+        strRawSignOnReply = ""
         strAddress = ""
         bln_RLCType = False
 
@@ -1792,7 +1792,7 @@ Public Class clsCommunications
             '# Sign-On to the meter: Start
             '#----------------------------------------------------
 
-            If Not SignOnMeter(strSignOn, SignOnRespose, blnAutoSignOff) Then Return False
+            If Not SignOnMeter(strSignOn, strRawSignOnReply, blnAutoSignOff) Then Return False
 
             '#------------------------------------------------
             '# Set the meter access level
@@ -1809,7 +1809,7 @@ Public Class clsCommunications
 
             ' MeterRawSignon is stored before RefreshMeterInfo runs.
             ' CheckMeterHWSWCompatibility later compares the live raw reply against it.
-            Data.Meter.MeterRawSignon = SignOnRespose
+            Data.Meter.MeterRawSignon = strRawSignOnReply
             If Data.Meter.RefreshMeterInfo(strSignOn, strHWBytes, strSWBytes, False) Then
 
                 '#--------------------------------------------------
