@@ -515,7 +515,7 @@ Public Class clsCommunications
         Dim intAccess As Integer
         Dim strEav As String
         Dim strAttributeaddress As String
-        Dim strComment As String
+        Dim strCategory As String
         Dim strNextAddress As String
         Dim intCount As Integer
         Dim blnAtleastOneSuccesful As Boolean
@@ -524,7 +524,7 @@ Public Class clsCommunications
         strEav = ""
         blnAtleastOneSuccesful = False
         strAttributeaddress = ""
-        strComment = ""
+        strCategory = ""
         intCount = 0
         ' intCount is 0 here. It is reused below as the forward-scan index and as the byte
         ' index.
@@ -536,10 +536,10 @@ Public Class clsCommunications
                     System.Console.WriteLine("ConfigureMeter:" & mobjData.Categories.Item(intCategoryLoop).Name)
                     System.Console.WriteLine("")
 
-                    strComment = mobjData.Categories.Item(intCategoryLoop).Name.Trim.ToLower
+                    strCategory = mobjData.Categories.Item(intCategoryLoop).Name.Trim.ToLower
                     intAccess = mobjData.User.UserAccessLevelRights
 
-                    If ProcessCategory(intCategoryLoop, intAccess, strComment) Then
+                    If ProcessCategory(intCategoryLoop, intAccess, strCategory) Then
                         For intAttributeLoop As Integer = 0 To .Count - 1
                             System.Console.WriteLine("ConfigureMeter:AttributeName:" & .Item(intAttributeLoop).Name & ":ConfigureData:" & .Item(intAttributeLoop).Detail.ConfigureData & ":ConfigModeOnly:" & .Item(intAttributeLoop).ConfigModeOnly)
 
@@ -547,7 +547,7 @@ Public Class clsCommunications
                             '# Get FRAM values
                             '#--------------------------------------------------
                             If .Item(intAttributeLoop).Detail.ConfigureData Then
-                                If ProcessAttributes(intAttributeLoop, strComment, intCategoryLoop, intAccess) Then
+                                If ProcessAttributes(intAttributeLoop, strCategory, intCategoryLoop, intAccess) Then
 
                                     ' An attribute starts a new write only if it has a Value
                                     ' and its FRAMText differs from strEav. At this point
@@ -657,12 +657,12 @@ Public Class clsCommunications
                                             ' odd-length FRAMValue would make Substring throw on
                                             ' the last step.
                                             For intCount = 0 To .Item(intAttributeLoop).FRAMValue.Length - 1 Step 2
-                                                Dim str As String
+                                                Dim strAttributeName As String
                                                 Dim strFrame As String
                                                 Dim intDetailLength As Integer
                                                 Dim intFramLength As Integer
 
-                                                str = .Item(intAttributeLoop).Name
+                                                strAttributeName = .Item(intAttributeLoop).Name
                                                 strFrame = .Item(intAttributeLoop).FRAMValue
                                                 intDetailLength = .Item(intAttributeLoop).Detail.Length
                                                 intFramLength = .Item(intAttributeLoop).FRAMValue.Length
@@ -743,7 +743,7 @@ Public Class clsCommunications
 
                         Next
                     Else
-                        System.Console.WriteLine("***NO PROCESS CAT:" & strComment)
+                        System.Console.WriteLine("***NO PROCESS CAT:" & strCategory)
                     End If
                 End If
             End With
@@ -762,9 +762,9 @@ Public Class clsCommunications
         Dim intSecurityCk As Integer = 0
 
         Dim strSecurityCk As String = ""
-        Dim strComment As String
-        Dim strFRAMValue As String
-        Dim strConfigValue As String
+        Dim strCommsAttributeName As String
+        Dim strEntryTableName As String
+        Dim strDSTAttributeName As String
 
         'If not Config mode then process TOU rate if required.
         With mobjData.Categories.Item(intCategoryLoop).Attributes
@@ -851,8 +851,8 @@ Public Class clsCommunications
             '#--------------------------------------------------
             '# CHECK FOR TOU CONFIGURATIONS
             '#--------------------------------------------------
-            strFRAMValue = ""
-            strConfigValue = ""
+            strEntryTableName = ""
+            strDSTAttributeName = ""
 
             ' TOU attributes are gated by name, using ALR level keys with the a suffix. The
             ' cases are tried in order and the first true one wins; an attribute that matches
@@ -911,15 +911,15 @@ Public Class clsCommunications
                 ' level 1 with MD_TABLE_1 looks for ALR1a_AllowMDEntryTableConfig.
                 System.Console.WriteLine("ConfigureMeter:AttributeSecurityCk:" & .Item(intAttributeLoop).Name)
 
-                strFRAMValue = .Item(intAttributeLoop).Name
+                strEntryTableName = .Item(intAttributeLoop).Name
 
-                If strFRAMValue.StartsWith("ENERGY") Then
+                If strEntryTableName.StartsWith("ENERGY") Then
                     strSecurityCk = "ALR" & intAccessRights.ToString & "a_AllowEREntryTableConfig"
                     intSecurityCk = 1
-                ElseIf strFRAMValue.StartsWith("MD") Then
+                ElseIf strEntryTableName.StartsWith("MD") Then
                     strSecurityCk = "ALR" & intAccessRights.ToString & "a_AllowMDEntryTableConfig"
                     intSecurityCk = 1
-                ElseIf strFRAMValue.ToLower.Contains("entry_table") Then
+                ElseIf strEntryTableName.ToLower.Contains("entry_table") Then
                     strSecurityCk = "ALR" & intAccessRights.ToString & "a_AllowEntryTableConfig"
                     intSecurityCk = 1
                 Else
@@ -956,9 +956,9 @@ Public Class clsCommunications
                 ' key. Other daylight saving attributes are allowed outside config mode.
                 System.Console.WriteLine("ConfigureMeter:AttributeSecurityCk:" & .Item(intAttributeLoop).Name)
 
-                strConfigValue = .Item(intAttributeLoop).Name
+                strDSTAttributeName = .Item(intAttributeLoop).Name
 
-                If strConfigValue.ToLower.Contains("tou switching on dst") Then
+                If strDSTAttributeName.ToLower.Contains("tou switching on dst") Then
                     strSecurityCk = "ALR" & intAccessRights.ToString & "a_AllowDST2Season"
                     intSecurityCk = 1
                 Else
@@ -991,9 +991,9 @@ Public Class clsCommunications
                 ' AllowElectInterface. Other communication options keep the ConfigModeOnly
                 ' decision made above.
                 strSecurityCk = "ALR" & intAccessRights.ToString & "_AllowElectInterface"
-                strComment = .Item(intAttributeLoop).Name
+                strCommsAttributeName = .Item(intAttributeLoop).Name
 
-                If strComment.ToLower.Contains("electrical initial baud rate") Or strComment.ToLower.Contains("electrical switch baud rate") Then
+                If strCommsAttributeName.ToLower.Contains("electrical initial baud rate") Or strCommsAttributeName.ToLower.Contains("electrical switch baud rate") Then
                     If mobjData.Categories.Item("Security").Attributes.Exists(strSecurityCk) Then
                         If mobjData.Categories.Item("Security").Attributes.Item(strSecurityCk).Value = "Enabled" Then
                             blnProcessAttribute = True
@@ -1198,11 +1198,11 @@ Public Class clsCommunications
 
         Dim blnProcessAttribute As Boolean
         Dim strSecurityCk As String
-        Dim strComment As String
+        Dim strSecurityCk1 As String
         Dim strBuffer As String
 
         strSecurityCk = ""
-        strComment = ""
+        strSecurityCk1 = ""
         strBuffer = ""
 
         '#--------------------------------------------------
@@ -1382,7 +1382,7 @@ Public Class clsCommunications
         strBuffer = ""
         ' If either of these two keys is set to Disabled, the user name is not written.
         strSecurityCk = "ALR" & intAccess.ToString & "a_AllowToolWriteLastConfigUserName"
-        strComment = "ALR" & intAccess.ToString & "AllowWriteLastConfigUserName"
+        strSecurityCk1 = "ALR" & intAccess.ToString & "AllowWriteLastConfigUserName"
 
         If Not mobjData.ConfigMode Then
             If mobjData.Categories.Item("Security").Attributes.Exists(strSecurityCk) Then
@@ -1391,8 +1391,8 @@ Public Class clsCommunications
                 End If
             End If
 
-            If mobjData.Categories.Item("Security").Attributes.Exists(strComment) Then
-                If mobjData.Categories.Item("Security").Attributes.Item(strComment).Value = "Disabled" Then
+            If mobjData.Categories.Item("Security").Attributes.Exists(strSecurityCk1) Then
+                If mobjData.Categories.Item("Security").Attributes.Item(strSecurityCk1).Value = "Disabled" Then
                     blnProcessAttribute = False
                 End If
             End If
