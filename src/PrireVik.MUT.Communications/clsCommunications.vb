@@ -1727,11 +1727,7 @@ Public Class clsCommunications
     ''' value not listed, including 0, falls back to 300.
     ''' </summary>
     Public Function SetBaudRate() As clsFlagBase.BaudRates
-        Dim intBaudRate As Short
-
-        intBaudRate = mobjData.User.UserOptions.BaudRate
-
-        Select Case intBaudRate
+        Select Case mobjData.User.UserOptions.BaudRate
             Case 300
                 Return clsFlagBase.BaudRates.Baud300
             Case 600
@@ -2833,7 +2829,7 @@ zExit:
     ''' </summary>
     Private Function FormatWriteError(ByVal strError As String, ByVal strSource As String) As String
         Dim strMod As String = ""
-        Dim strRawErrode As String = ""
+        Dim strRawError As String = ""
         '******************************************************************************************
 
         If strError Is Nothing Then
