@@ -185,7 +185,7 @@ Public Class clsCommunications
         strALR4aBytes = ""
 
         Dim strSignOn As String = ""
-        Dim strSignOnBytes As String = ""
+        Dim strHWBytes As String = ""
         Dim strSWBytes As String = ""
 
         Dim bln_RLCType As Boolean
@@ -218,7 +218,7 @@ Public Class clsCommunications
             If Not SetMeterAcessLevel(strSignOnReply, True, bln_RLCType) Then Return False
 
             '   Get the HW/SW bytes
-            If Not ReadHWAndSWBytes(strSignOnReply, bln_RLCType, strSignOnBytes, strSWBytes, True) Then Return False
+            If Not ReadHWAndSWBytes(strSignOnReply, bln_RLCType, strHWBytes, strSWBytes, True) Then Return False
 
 
             '   Read the active security access levels
@@ -226,7 +226,7 @@ Public Class clsCommunications
                     blnALR4aActive, strALR1Bytes, strALR1aBytes, strALR2Bytes, strALR2aBytes, strALR3Bytes, strALR3aBytes, strALR4Bytes, strALR4aBytes) Then Return False
 
             '   Refresh the meter instance with the new sign on information
-            If Not Data.Meter.RefreshMeterInfo(strSignOnReply, strSignOnBytes, strSWBytes, True) Then
+            If Not Data.Meter.RefreshMeterInfo(strSignOnReply, strHWBytes, strSWBytes, True) Then
 
                 ' aborted due to different meter.
                 mobjFlag.SignOff()
@@ -364,9 +364,9 @@ Public Class clsCommunications
         Dim strSignOnReply As String = ""
         Dim strRawSignOnReply As String = ""
 
-        Dim strSignOnBytes As String = ""
+        Dim strHWBytes As String = ""
         Dim strSignOn As String = ""
-        Dim strSignOnBytes1 As String = ""
+        Dim strSWBytes As String = ""
         Dim bln_RLCType As Boolean
         Dim lngAttributeCount As Integer
         Dim lngAttributeLoop As Integer
@@ -386,8 +386,8 @@ Public Class clsCommunications
         Dim strBuffer As String = ""
 
 
-        strSignOnBytes = ""
-        strSignOnBytes1 = ""
+        strHWBytes = ""
+        strSWBytes = ""
         strSignOn = ""
         bln_RLCType = False
         blnConfigureIsRequired = False
@@ -415,7 +415,7 @@ Public Class clsCommunications
 
             '   Get the HW/SW bytes
 
-            If Not ReadHWAndSWBytes(strSignOnReply, bln_RLCType, strSignOnBytes, strSignOnBytes1, blnAutoSignOff) Then Return False
+            If Not ReadHWAndSWBytes(strSignOnReply, bln_RLCType, strHWBytes, strSWBytes, blnAutoSignOff) Then Return False
             '*******************************************************************************************************************************
 
             '   Read the active security access levels
@@ -429,7 +429,7 @@ Public Class clsCommunications
 
             '   Check to see if the active op security access levels are the same as those on the connected meter
             '   if not leave w/ error, dont configure any options. Config options is ALL or notta.
-            If Not CheckMeterHWSWCompatibility(strRawSignOnReply, strSignOnReply, bln_RLCType, strSignOnBytes, strSignOnBytes1) Then Return False
+            If Not CheckMeterHWSWCompatibility(strRawSignOnReply, strSignOnReply, bln_RLCType, strHWBytes, strSWBytes) Then Return False
             '*******************************************************************************************************************************
 
             If Not mobjData.ConfigMode Then
@@ -515,7 +515,7 @@ Public Class clsCommunications
         Dim intAccess As Integer
         Dim strEav As String
         Dim strAttributeaddress As String
-        Dim strComment As String
+        Dim strCategory As String
         Dim strNextAddress As String
         Dim intCount As Integer
         Dim blnAtleastOneSuccesful As Boolean
@@ -524,7 +524,7 @@ Public Class clsCommunications
         strEav = ""
         blnAtleastOneSuccesful = False
         strAttributeaddress = ""
-        strComment = ""
+        strCategory = ""
         intCount = 0
         ' intCount is 0 here. It is reused below as the forward-scan index and as the byte
         ' index.
@@ -536,10 +536,10 @@ Public Class clsCommunications
                     System.Console.WriteLine("ConfigureMeter:" & mobjData.Categories.Item(intCategoryLoop).Name)
                     System.Console.WriteLine("")
 
-                    strComment = mobjData.Categories.Item(intCategoryLoop).Name.Trim.ToLower
+                    strCategory = mobjData.Categories.Item(intCategoryLoop).Name.Trim.ToLower
                     intAccess = mobjData.User.UserAccessLevelRights
 
-                    If ProcessCategory(intCategoryLoop, intAccess, strComment) Then
+                    If ProcessCategory(intCategoryLoop, intAccess, strCategory) Then
                         For intAttributeLoop As Integer = 0 To .Count - 1
                             System.Console.WriteLine("ConfigureMeter:AttributeName:" & .Item(intAttributeLoop).Name & ":ConfigureData:" & .Item(intAttributeLoop).Detail.ConfigureData & ":ConfigModeOnly:" & .Item(intAttributeLoop).ConfigModeOnly)
 
@@ -547,7 +547,7 @@ Public Class clsCommunications
                             '# Get FRAM values
                             '#--------------------------------------------------
                             If .Item(intAttributeLoop).Detail.ConfigureData Then
-                                If ProcessAttributes(intAttributeLoop, strComment, intCategoryLoop, intAccess) Then
+                                If ProcessAttributes(intAttributeLoop, strCategory, intCategoryLoop, intAccess) Then
 
                                     ' An attribute starts a new write only if it has a Value
                                     ' and its FRAMText differs from strEav. At this point
@@ -657,12 +657,12 @@ Public Class clsCommunications
                                             ' odd-length FRAMValue would make Substring throw on
                                             ' the last step.
                                             For intCount = 0 To .Item(intAttributeLoop).FRAMValue.Length - 1 Step 2
-                                                Dim str As String
+                                                Dim strAttributeName As String
                                                 Dim strFrame As String
                                                 Dim intDetailLength As Integer
                                                 Dim intFramLength As Integer
 
-                                                str = .Item(intAttributeLoop).Name
+                                                strAttributeName = .Item(intAttributeLoop).Name
                                                 strFrame = .Item(intAttributeLoop).FRAMValue
                                                 intDetailLength = .Item(intAttributeLoop).Detail.Length
                                                 intFramLength = .Item(intAttributeLoop).FRAMValue.Length
@@ -743,7 +743,7 @@ Public Class clsCommunications
 
                         Next
                     Else
-                        System.Console.WriteLine("***NO PROCESS CAT:" & strComment)
+                        System.Console.WriteLine("***NO PROCESS CAT:" & strCategory)
                     End If
                 End If
             End With
@@ -762,9 +762,9 @@ Public Class clsCommunications
         Dim intSecurityCk As Integer = 0
 
         Dim strSecurityCk As String = ""
-        Dim strComment As String
-        Dim strFRAMValue As String
-        Dim strConfigValue As String
+        Dim strCommsAttributeName As String
+        Dim strEntryTableName As String
+        Dim strDSTAttributeName As String
 
         'If not Config mode then process TOU rate if required.
         With mobjData.Categories.Item(intCategoryLoop).Attributes
@@ -851,8 +851,8 @@ Public Class clsCommunications
             '#--------------------------------------------------
             '# CHECK FOR TOU CONFIGURATIONS
             '#--------------------------------------------------
-            strFRAMValue = ""
-            strConfigValue = ""
+            strEntryTableName = ""
+            strDSTAttributeName = ""
 
             ' TOU attributes are gated by name, using ALR level keys with the a suffix. The
             ' cases are tried in order and the first true one wins; an attribute that matches
@@ -911,15 +911,15 @@ Public Class clsCommunications
                 ' level 1 with MD_TABLE_1 looks for ALR1a_AllowMDEntryTableConfig.
                 System.Console.WriteLine("ConfigureMeter:AttributeSecurityCk:" & .Item(intAttributeLoop).Name)
 
-                strFRAMValue = .Item(intAttributeLoop).Name
+                strEntryTableName = .Item(intAttributeLoop).Name
 
-                If strFRAMValue.StartsWith("ENERGY") Then
+                If strEntryTableName.StartsWith("ENERGY") Then
                     strSecurityCk = "ALR" & intAccessRights.ToString & "a_AllowEREntryTableConfig"
                     intSecurityCk = 1
-                ElseIf strFRAMValue.StartsWith("MD") Then
+                ElseIf strEntryTableName.StartsWith("MD") Then
                     strSecurityCk = "ALR" & intAccessRights.ToString & "a_AllowMDEntryTableConfig"
                     intSecurityCk = 1
-                ElseIf strFRAMValue.ToLower.Contains("entry_table") Then
+                ElseIf strEntryTableName.ToLower.Contains("entry_table") Then
                     strSecurityCk = "ALR" & intAccessRights.ToString & "a_AllowEntryTableConfig"
                     intSecurityCk = 1
                 Else
@@ -956,9 +956,9 @@ Public Class clsCommunications
                 ' key. Other daylight saving attributes are allowed outside config mode.
                 System.Console.WriteLine("ConfigureMeter:AttributeSecurityCk:" & .Item(intAttributeLoop).Name)
 
-                strConfigValue = .Item(intAttributeLoop).Name
+                strDSTAttributeName = .Item(intAttributeLoop).Name
 
-                If strConfigValue.ToLower.Contains("tou switching on dst") Then
+                If strDSTAttributeName.ToLower.Contains("tou switching on dst") Then
                     strSecurityCk = "ALR" & intAccessRights.ToString & "a_AllowDST2Season"
                     intSecurityCk = 1
                 Else
@@ -991,9 +991,9 @@ Public Class clsCommunications
                 ' AllowElectInterface. Other communication options keep the ConfigModeOnly
                 ' decision made above.
                 strSecurityCk = "ALR" & intAccessRights.ToString & "_AllowElectInterface"
-                strComment = .Item(intAttributeLoop).Name
+                strCommsAttributeName = .Item(intAttributeLoop).Name
 
-                If strComment.ToLower.Contains("electrical initial baud rate") Or strComment.ToLower.Contains("electrical switch baud rate") Then
+                If strCommsAttributeName.ToLower.Contains("electrical initial baud rate") Or strCommsAttributeName.ToLower.Contains("electrical switch baud rate") Then
                     If mobjData.Categories.Item("Security").Attributes.Exists(strSecurityCk) Then
                         If mobjData.Categories.Item("Security").Attributes.Item(strSecurityCk).Value = "Enabled" Then
                             blnProcessAttribute = True
@@ -1198,11 +1198,11 @@ Public Class clsCommunications
 
         Dim blnProcessAttribute As Boolean
         Dim strSecurityCk As String
-        Dim strComment As String
+        Dim strSecurityCk1 As String
         Dim strBuffer As String
 
         strSecurityCk = ""
-        strComment = ""
+        strSecurityCk1 = ""
         strBuffer = ""
 
         '#--------------------------------------------------
@@ -1382,7 +1382,7 @@ Public Class clsCommunications
         strBuffer = ""
         ' If either of these two keys is set to Disabled, the user name is not written.
         strSecurityCk = "ALR" & intAccess.ToString & "a_AllowToolWriteLastConfigUserName"
-        strComment = "ALR" & intAccess.ToString & "AllowWriteLastConfigUserName"
+        strSecurityCk1 = "ALR" & intAccess.ToString & "AllowWriteLastConfigUserName"
 
         If Not mobjData.ConfigMode Then
             If mobjData.Categories.Item("Security").Attributes.Exists(strSecurityCk) Then
@@ -1391,8 +1391,8 @@ Public Class clsCommunications
                 End If
             End If
 
-            If mobjData.Categories.Item("Security").Attributes.Exists(strComment) Then
-                If mobjData.Categories.Item("Security").Attributes.Item(strComment).Value = "Disabled" Then
+            If mobjData.Categories.Item("Security").Attributes.Exists(strSecurityCk1) Then
+                If mobjData.Categories.Item("Security").Attributes.Item(strSecurityCk1).Value = "Disabled" Then
                     blnProcessAttribute = False
                 End If
             End If
@@ -1493,7 +1493,7 @@ Public Class clsCommunications
     ''' </summary>
     Public Function ReadDataWithAck(ByVal strReadCommand As String, ByRef strReturnData As String, ByVal ReadAttempts As Integer, Optional ByVal strReadParameter As String = " ") As Boolean
         Dim strSignOnReply As String = ""
-        Dim strSignByOn As String = ""
+        Dim strSignOnResponse As String = ""
         Try
             With mobjFlag
                 ' These flags are set on the shared mobjFlag and remain after this call, so
@@ -1504,7 +1504,7 @@ Public Class clsCommunications
                 '#--------------------------------------------------
                 '# Sign-On to the meter
                 '#--------------------------------------------------
-                If Not .SignOn(strSignOnReply, strSignByOn, False) Then
+                If Not .SignOn(strSignOnReply, strSignOnResponse, False) Then
                     '===========================
                     mstrErrorDescription = FormatSignOnError(.ErrorObj.Description, mobjFlag.ErrorObj.Source)
                     mobjFlag.SignOff()
@@ -1540,7 +1540,7 @@ Public Class clsCommunications
     ''' </summary>
     Public Function SendUnformattedReadCommand(ByVal strCommand As String, ByVal intLength As Integer, ByRef strBuffer As String) As Boolean
         Dim strSignOnReply As String = ""
-        Dim strSignByOn As String = ""
+        Dim strSignOnResponse As String = ""
         Try
             With mobjFlag
                 .DontCheckSignOnResponseLength = True
@@ -1549,7 +1549,7 @@ Public Class clsCommunications
                 '#--------------------------------------------------
                 '# Sign-On to the meter
                 '#--------------------------------------------------
-                If Not .SignOn(strSignOnReply, strSignByOn, True) Then
+                If Not .SignOn(strSignOnReply, strSignOnResponse, True) Then
                     '===========================
                     mstrErrorDescription = FormatSignOnError(.ErrorObj.Description, mobjFlag.ErrorObj.Source)
                     mobjFlag.SignOff()
@@ -1576,7 +1576,7 @@ Public Class clsCommunications
 
     Public Function SendFormattedReadCommand(ByVal strCommand As String, ByRef strBuffer As String, Optional ByVal strCommandParameter As String = "") As Boolean
         Dim strSignOnReply As String = ""
-        Dim strSignByOn As String = ""
+        Dim strSignOnResponse As String = ""
         Try
             With mobjFlag
                 ' This is the only entry point here that leaves sign-on response length
@@ -1588,7 +1588,7 @@ Public Class clsCommunications
                 '#--------------------------------------------------
                 '# Sign-On to the meter
                 '#--------------------------------------------------
-                If Not .SignOn(strSignOnReply, strSignByOn, True) Then
+                If Not .SignOn(strSignOnReply, strSignOnResponse, True) Then
                     '===========================
                     mstrErrorDescription = FormatSignOnError(.ErrorObj.Description, mobjFlag.ErrorObj.Source)
                     mobjFlag.SignOff()
@@ -1625,7 +1625,7 @@ Public Class clsCommunications
     Public Function SendFormattedWriteCommand(ByVal strCommand As String, ByVal strCommandParameter As String, Optional ByVal blnCompare As Boolean = False, Optional ByVal blnSignOff As Boolean = False) As Boolean
 
         Dim strSignOnReply As String = ""
-        Dim strSignByOn As String = ""
+        Dim strSignOnResponse As String = ""
 
         Try
             '#-------------------------------------------------
@@ -1727,11 +1727,7 @@ Public Class clsCommunications
     ''' value not listed, including 0, falls back to 300.
     ''' </summary>
     Public Function SetBaudRate() As clsFlagBase.BaudRates
-        Dim intBaudRate As Short
-
-        intBaudRate = mobjData.User.UserOptions.BaudRate
-
-        Select Case intBaudRate
+        Select Case mobjData.User.UserOptions.BaudRate
             Case 300
                 Return clsFlagBase.BaudRates.Baud300
             Case 600
@@ -1775,14 +1771,14 @@ Public Class clsCommunications
         Dim strByteData As String = ""
         Dim strHWBytes As String = ""
         Dim strSignOn As String
-        Dim SignOnRespose As String
+        Dim strRawSignOnReply As String
         Dim strAddress As String
         Dim strSWBytes As String = ""
 
         ' default set
         strBuffer = ""
         strSignOn = ""
-        SignOnRespose = ""
+        strRawSignOnReply = ""
         strAddress = ""
         bln_RLCType = False
 
@@ -1792,7 +1788,7 @@ Public Class clsCommunications
             '# Sign-On to the meter: Start
             '#----------------------------------------------------
 
-            If Not SignOnMeter(strSignOn, SignOnRespose, blnAutoSignOff) Then Return False
+            If Not SignOnMeter(strSignOn, strRawSignOnReply, blnAutoSignOff) Then Return False
 
             '#------------------------------------------------
             '# Set the meter access level
@@ -1809,7 +1805,7 @@ Public Class clsCommunications
 
             ' MeterRawSignon is stored before RefreshMeterInfo runs.
             ' CheckMeterHWSWCompatibility later compares the live raw reply against it.
-            Data.Meter.MeterRawSignon = SignOnRespose
+            Data.Meter.MeterRawSignon = strRawSignOnReply
             If Data.Meter.RefreshMeterInfo(strSignOn, strHWBytes, strSWBytes, False) Then
 
                 '#--------------------------------------------------
@@ -2833,7 +2829,7 @@ zExit:
     ''' </summary>
     Private Function FormatWriteError(ByVal strError As String, ByVal strSource As String) As String
         Dim strMod As String = ""
-        Dim strRawErrode As String = ""
+        Dim strRawError As String = ""
         '******************************************************************************************
 
         If strError Is Nothing Then
