@@ -6,8 +6,7 @@ Public Class clsEncDec
     ''' <param name="strData">The string to be converted to UTF-8 bytes.</param>
     Public Function StringAsUtf8Bytes(ByVal strData As String) As Byte()
 
-        Dim bytEllipsis As Byte() = System.Text.Encoding.UTF8.GetBytes(strData)
-        Return bytEllipsis
+        Return System.Text.Encoding.UTF8.GetBytes(strData)
 
     End Function
 
