@@ -62,10 +62,10 @@ Public Class clsMPPCFlag
   ''' Returns False with strError set on NAK, bad BCC, no data or any exception. strResponse is
   ''' changed only on success.
   ''' </summary>
-  Public Function ReceiveMPPCString(ByRef strResponse As String, ByRef strError As String, Optional ByVal CharCount As Integer = 0, Optional ByVal intTimeoutSeconds As Double = -1) As Boolean
+  Public Function ReceiveMPPCString(ByRef strResponse As String, ByRef strError As String, Optional ByVal CharCount As Integer = 0, Optional ByVal dblTimeoutSeconds As Double = -1) As Boolean
     Dim strTmp As String = ""
     Try
-      If MyBase.ReceiveData(strTmp, CharCount, intTimeoutSeconds, -1) Then
+      If MyBase.ReceiveData(strTmp, CharCount, dblTimeoutSeconds, -1) Then
         ' A single NAK character is reported as a refusal instead of being passed to the BCC
         ' check.
         If strTmp.Length = 1 Then

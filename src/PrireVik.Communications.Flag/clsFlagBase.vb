@@ -361,8 +361,8 @@ ByRef Reply As String, ByVal AutoSignOff As Boolean, ByVal NumberAttempts As Int
     End Function
     Public Function ReadData(ByVal Address As String, ByVal Length As Integer, _
 ByRef Reply As String, ByVal AutoSignOff As Boolean, ByVal NumberAttempts As Integer, _
-ByVal enuWriteType As ReadWriteType) As Boolean
-        Return ReadData(Address, Length, Reply, AutoSignOff, NumberAttempts, enuWriteType, "")
+ByVal enuReadType As ReadWriteType) As Boolean
+        Return ReadData(Address, Length, Reply, AutoSignOff, NumberAttempts, enuReadType, "")
     End Function
     ''' <summary>
     ''' Reads Length bytes from a hex Address. Only unformatted reads are split into blocks of
@@ -371,7 +371,7 @@ ByVal enuWriteType As ReadWriteType) As Boolean
     ''' </summary>
     Public Function ReadData(ByVal Address As String, ByVal Length As Integer, _
 ByRef Reply As String, ByVal AutoSignOff As Boolean, ByVal NumberAttempts As Integer, _
-ByVal enuWriteType As ReadWriteType, _
+ByVal enuReadType As ReadWriteType, _
         ByVal strReadCommandParameter As String) As Boolean
         'Sends And Reads Data From The Meter
         'Function That Sends And Receives Data From The Meter And Handles Echo
@@ -388,7 +388,7 @@ ByVal enuWriteType As ReadWriteType, _
         Dim blnMoreData As Boolean
 
         Try
-            strTemp = FormatIECCommand(enuWriteType, True)
+            strTemp = FormatIECCommand(enuReadType, True)
 
             If Not OpenPort() Then
                 Return False
@@ -399,8 +399,8 @@ ByVal enuWriteType As ReadWriteType, _
                 Return False
             End If
             ' Text and DLMS reads may have a zero length; the other types must give one.
-            If enuWriteType <> ReadWriteType.UnformattedWithText And
-                enuWriteType <> ReadWriteType.DLMSPDU Then
+            If enuReadType <> ReadWriteType.UnformattedWithText And
+                enuReadType <> ReadWriteType.DLMSPDU Then
                 If Length = 0 Then
 
                     LogError("The Length Of Data To Read Is Invalid", "BralerioFlag.Flag.ReadData")
@@ -408,9 +408,9 @@ ByVal enuWriteType As ReadWriteType, _
                 End If
             End If
             Reply = ""
-            If Length > 0 Or enuWriteType = ReadWriteType.DLMSPDU Or enuWriteType = ReadWriteType.FormattedCommand _
-            Or enuWriteType = ReadWriteType.UnformattedWithText Then
-                If enuWriteType <> ReadWriteType.UnformattedWithText Then
+            If Length > 0 Or enuReadType = ReadWriteType.DLMSPDU Or enuReadType = ReadWriteType.FormattedCommand _
+            Or enuReadType = ReadWriteType.UnformattedWithText Then
+                If enuReadType <> ReadWriteType.UnformattedWithText Then
                     ' The address is parsed as hex, and the trailing "&" makes Val return a Long.
                     ' Text reads use Address as raw text instead.
                     lngAddress = Val("&H" & Address & "&")
@@ -419,7 +419,7 @@ ByVal enuWriteType As ReadWriteType, _
 
                 ' For example, Length 40 with 16-byte blocks reads 16, 16 and 8 bytes at the
                 ' address, address+16 and address+32.
-                If Length > CInt(m_ReadBlockSize) And enuWriteType = ReadWriteType.UnformattedCommand Then
+                If Length > CInt(m_ReadBlockSize) And enuReadType = ReadWriteType.UnformattedCommand Then
                     intCharCount = CInt(m_ReadBlockSize)
                 Else
                     intCharCount = Length
@@ -432,9 +432,9 @@ ByVal enuWriteType As ReadWriteType, _
                         Return True
                     End If
 
-                    If enuWriteType <> ReadWriteType.FormattedCommand And _
-                    enuWriteType <> ReadWriteType.UnformattedWithText And
-                        enuWriteType <> ReadWriteType.DLMSPDU Then
+                    If enuReadType <> ReadWriteType.FormattedCommand And _
+                    enuReadType <> ReadWriteType.UnformattedWithText And
+                        enuReadType <> ReadWriteType.DLMSPDU Then
 
                         ' Address sizes of 2, 3 and 4 bytes give 4, 6 and 8 hex digits. Formatted,
                         ' text and DLMS commands always use 4.
@@ -464,7 +464,7 @@ ByVal enuWriteType As ReadWriteType, _
                             strCommand = .SOH & "R1" & .STX & "02(0001)" & .ETX
                         Else
 
-                            If enuWriteType = ReadWriteType.UnformattedWithText Then
+                            If enuReadType = ReadWriteType.UnformattedWithText Then
                                 strCommand = .SOH & strTemp & .STX & Address & "(" & strReadCommandParameter.Trim & ")" & .ETX
 
                             Else
@@ -478,7 +478,7 @@ ByVal enuWriteType As ReadWriteType, _
                                 ' Only a DLMS read with a non-empty parameter puts that parameter
                                 ' in the parentheses. Every other case puts the byte count there
                                 ' as two hex digits.
-                                If strReadCommandParameter = "" Or enuWriteType <> ReadWriteType.DLMSPDU Then
+                                If strReadCommandParameter = "" Or enuReadType <> ReadWriteType.DLMSPDU Then
                                     strCommand = .SOH & strTemp & .STX & strAddr.PadLeft(intNumOfDigits, "0") & "(" & Hex(intCharCount).PadLeft(2, "0") & ")" & .ETX
                                 Else
                                     strCommand = .SOH & strTemp & .STX & strAddr.PadLeft(intNumOfDigits, "0") & "(" & strReadCommandParameter.Trim() & ")" & .ETX
@@ -491,7 +491,7 @@ ByVal enuWriteType As ReadWriteType, _
 
                     ' A failed block ends the read, and Reply still holds the blocks read before
                     ' it.
-                    If ReadAddressData(strCommand, strRep, NumberAttempts, intCharCount, enuWriteType) = False Then
+                    If ReadAddressData(strCommand, strRep, NumberAttempts, intCharCount, enuReadType) = False Then
                         ' Copying the disable setting into the one-shot buffer makes the following
                         ' SignOff return True without sending when auto sign-off is disabled.
                         If AutoSignOff = True Then
@@ -504,7 +504,7 @@ ByVal enuWriteType As ReadWriteType, _
 
                     Reply = Reply & strRep
 
-                    If enuWriteType = ReadWriteType.UnformattedCommand Then
+                    If enuReadType = ReadWriteType.UnformattedCommand Then
                         lngAddress += CInt(m_ReadBlockSize)
                         j += 1
                         ' j counts finished blocks. The last block is the remainder: Length minus
@@ -728,7 +728,7 @@ ByVal enuWriteType As ReadWriteType, _
         Dim lngTemp As Integer
         Dim blnMoreData As Boolean
         Dim blnFirstChar As Boolean
-        Dim blnCountZeros As Integer = 0
+        Dim intCountZeros As Integer = 0
         Dim intTempNum As Integer
         Dim strBuff As String
 
@@ -782,7 +782,7 @@ ByVal enuWriteType As ReadWriteType, _
 
 
                         Application.DoEvents()
-                        lngTemp = CInt(m_msc.ReadByte)
+                        lngTemp = m_msc.ReadByte
                         Application.DoEvents()
                         ' A zero byte is dropped only when it is the first byte of the reply.
                         If blnFirstChar = False Or (blnFirstChar = True And lngTemp <> 0) Then
@@ -793,10 +793,10 @@ ByVal enuWriteType As ReadWriteType, _
 
                         ' Sleeps 1 ms on every tenth empty poll, so the wait does not spin the
                         ' processor at full load while it still pumps messages.
-                        blnCountZeros = blnCountZeros + 1
+                        intCountZeros = intCountZeros + 1
                         Application.DoEvents()
-                        If blnCountZeros = 10 Then
-                            blnCountZeros = 0
+                        If intCountZeros = 10 Then
+                            intCountZeros = 0
 
                             Application.DoEvents()
                             System.Threading.Thread.Sleep(1)
@@ -1010,7 +1010,7 @@ ByVal enuWriteType As ReadWriteType, _
     Public Function WriteData(ByVal Address As String, ByVal strWriteData As String, ByVal WriteAttempts As Short, ByVal AutoSignOff As Boolean, ByVal enuWriteType As ReadWriteType, ByVal strWriteCommandParameter As String) As Boolean
         'Sends The Write Command And Data To The Meter
 
-        Dim db_lngDataAddress As Double
+        Dim dblDataAddress As Double
         Dim intAttempt As Integer
         Dim blnAck As Boolean
         Dim blnMoreData As Boolean
@@ -1049,7 +1049,7 @@ ByVal enuWriteType As ReadWriteType, _
             End If
 
             If enuWriteType <> ReadWriteType.UnformattedWithText Then
-                db_lngDataAddress = Val("&H" & Address & "&")
+                dblDataAddress = Val("&H" & Address & "&")
 
             End If
 
@@ -1095,7 +1095,7 @@ ByVal enuWriteType As ReadWriteType, _
 
                 With m_objChars
                     If m_blnExtendedMode = True Then
-                        If SendNLCommand(Hex(db_lngDataAddress).PadLeft(intNumOfDigits, "0"), Hex(intCharCountCurrentDataBlock).PadLeft(2, "0")) = False Then
+                        If SendNLCommand(Hex(dblDataAddress).PadLeft(intNumOfDigits, "0"), Hex(intCharCountCurrentDataBlock).PadLeft(2, "0")) = False Then
 
                             Return False
                         End If
@@ -1108,7 +1108,7 @@ ByVal enuWriteType As ReadWriteType, _
                         If enuWriteType = ReadWriteType.UnformattedWithText Then
                             strCommand = .SOH & strData2Tx & .STX & Address & "(" & strCurrentDataBlock.Trim & ")" & .ETX
                         Else
-                            strAddr = Hex(db_lngDataAddress).ToString
+                            strAddr = Hex(dblDataAddress).ToString
                             If strAddr.Length > intNumOfDigits Then
                                 strAddr = strAddr.Substring(strAddr.Length - intNumOfDigits)
                             End If
@@ -1125,7 +1125,7 @@ ByVal enuWriteType As ReadWriteType, _
                 ' The address is advanced after the command is built, so it already points at the
                 ' next block while this one is retried.
                 If enuWriteType <> ReadWriteType.UnformattedWithText Then
-                    db_lngDataAddress = db_lngDataAddress + CInt(m_WriteBlockSize)
+                    dblDataAddress = dblDataAddress + CInt(m_WriteBlockSize)
                 End If
                 AddBCC(strCommand)
 
@@ -1618,16 +1618,16 @@ ByVal enuWriteType As ReadWriteType, _
         End Get
         Set(strCommPort As String)
             On Error GoTo ErrorTrap
-            Dim lngTemp As Boolean
+            Dim blnWasOpen As Boolean
             Dim strTemp As String
             With Me.m_msc
                 strTemp = .PortName
-                lngTemp = .IsOpen
-                If lngTemp Then
+                blnWasOpen = .IsOpen
+                If blnWasOpen Then
                     .Close()
                 End If
                 .PortName = strCommPort
-                If lngTemp Then
+                If blnWasOpen Then
                     .Open()
                 End If
             End With
@@ -1685,18 +1685,18 @@ ErrorTrap:
         End Get
         Set(strValue As String)
 
-            Dim lngm_intFirstComma As Integer
+            Dim intFirstComma As Integer
             ' Fields are applied in order, so a value that fails part way leaves the earlier
             ' fields set, and the error is then "Invalid Comm Port Settings". Parity is matched
             ' case-insensitively. An unknown parity or stop-bit value keeps the current one.
             Try
-                lngm_intFirstComma = InStr(1, strValue, ",")
-                Me.m_msc.BaudRate = Left(strValue, lngm_intFirstComma - 1)
-                strValue = Right(strValue, Len(strValue) - lngm_intFirstComma)
-                lngm_intFirstComma = InStr(1, strValue, ",")
+                intFirstComma = InStr(1, strValue, ",")
+                Me.m_msc.BaudRate = Left(strValue, intFirstComma - 1)
+                strValue = Right(strValue, Len(strValue) - intFirstComma)
+                intFirstComma = InStr(1, strValue, ",")
 
                 Dim strTemp As String
-                strTemp = UCase(Left(strValue, lngm_intFirstComma - 1))
+                strTemp = UCase(Left(strValue, intFirstComma - 1))
 
                 If strTemp = "E" Then
                     Me.m_msc.Parity = IO.Ports.Parity.Even
@@ -1708,11 +1708,11 @@ ErrorTrap:
                     Me.m_msc.Parity = IO.Ports.Parity.Odd
                 End If
 
-                strValue = Right(strValue, Len(strValue) - lngm_intFirstComma)
-                lngm_intFirstComma = InStr(1, strValue, ",")
-                Me.m_msc.DataBits = Left(strValue, lngm_intFirstComma - 1)
+                strValue = Right(strValue, Len(strValue) - intFirstComma)
+                intFirstComma = InStr(1, strValue, ",")
+                Me.m_msc.DataBits = Left(strValue, intFirstComma - 1)
 
-                strTemp = Right(strValue, Len(strValue) - lngm_intFirstComma)
+                strTemp = Right(strValue, Len(strValue) - intFirstComma)
 
                 If strTemp = "1" Then
                     Me.m_msc.StopBits = IO.Ports.StopBits.One
