@@ -709,12 +709,12 @@ Public Class ucBase
     End Sub
 
     Private Sub CheckControlPermissions(ByVal intAccessCount As Integer, ByVal strTempAttribute As String, ByVal strTempAttribute1 As String, ByVal strTempAttribute2 As String, ByRef arrExcludeList() As String, ByRef blnDisablePassiveTOU As Boolean, ByRef blnDisableActiveTOU As Boolean, ByRef blnDisableEmergTOU As Boolean)
-        Dim strLevel As Integer
+        Dim intLevel As Integer
         Dim arrAttributeName() As String
         Dim arrControlAttributeName() As String
         Dim I As Integer
 
-        strLevel = pobjData.User.UserAccessLevelRights
+        intLevel = pobjData.User.UserAccessLevelRights
 
         ' intAccessCount is a mode code set by GetSecurityAttributesForControl rather than a plain
         ' count. Codes with no Case here leave everything unchanged.
@@ -820,11 +820,11 @@ Public Class ucBase
                 ReDim arrAttributeName(2)
                 ReDim arrControlAttributeName(2)
 
-                arrAttributeName(0) = "ALR" & strLevel.ToString & "_SetRevEnergyThreshold"   'Reverse Power Level
+                arrAttributeName(0) = "ALR" & intLevel.ToString & "_SetRevEnergyThreshold"   'Reverse Power Level
                 arrControlAttributeName(0) = "txtReversePowerLevel"
-                arrAttributeName(1) = "ALR" & strLevel.ToString & "_SetPowerMeasurement"    'Power Fractional
+                arrAttributeName(1) = "ALR" & intLevel.ToString & "_SetPowerMeasurement"    'Power Fractional
                 arrControlAttributeName(1) = "chkCalcValue"
-                arrAttributeName(2) = "ALR" & strLevel.ToString & "_SetSchemeID"            'Scheme ID
+                arrAttributeName(2) = "ALR" & intLevel.ToString & "_SetSchemeID"            'Scheme ID
                 arrControlAttributeName(2) = "txtSchemeID"
 
                 For I = 0 To 2
@@ -843,7 +843,7 @@ Public Class ucBase
             ' This case builds its own attribute names from the rights level and ignores the names
             ' passed in.
             Case 6
-                strTempAttribute = "ALR" & strLevel.ToString & "_AllowDSTDisable"
+                strTempAttribute = "ALR" & intLevel.ToString & "_AllowDSTDisable"
                 If pobjData.Categories("Security").Attributes.Exists(strTempAttribute) Then
                     If pobjData.Categories("Security").Attributes.Item(strTempAttribute).Value = "Enabled" Then
                         ' The FRAM value decides whether the whole DST layout stays editable
@@ -863,7 +863,7 @@ Public Class ucBase
                             arrExcludeList(0) = "chkDaylightDisable"
                         End If
 
-                        strTempAttribute = "ALR" & strLevel.ToString & "a_AllowDST2Season"
+                        strTempAttribute = "ALR" & intLevel.ToString & "a_AllowDST2Season"
                         If pobjData.Categories("Security").Attributes.Exists(strTempAttribute) Then
                             If pobjData.Categories("Security").Attributes.Item(strTempAttribute).Value = "Enabled" Then
                                 ' ReDim Preserve grows a one-element list to nine slots. Slots 1
@@ -874,7 +874,7 @@ Public Class ucBase
                         End If
                         mblnDisabledControls = True
                     Else
-                        strTempAttribute = "ALR" & strLevel.ToString & "a_AllowDST2Season"
+                        strTempAttribute = "ALR" & intLevel.ToString & "a_AllowDST2Season"
                         If pobjData.Categories("Security").Attributes.Exists(strTempAttribute) Then
                             If pobjData.Categories("Security").Attributes.Item(strTempAttribute).Value = "Enabled" Then
                                 ReDim arrExcludeList(0)
@@ -946,9 +946,9 @@ Public Class ucBase
 
     Private Sub GetSecurityAttributesForControl(ByRef intAccessType As Integer, ByRef strTempAttribute As String, ByRef strTempAttribute1 As String, ByRef strTempAttribute2 As String, ByRef intAccessCount As Integer)
         Dim strControlName As String = ""
-        Dim strLevel As Integer
+        Dim intLevel As Integer
 
-        strLevel = pobjData.User.UserAccessLevelRights
+        intLevel = pobjData.User.UserAccessLevelRights
         ' The screen is identified by the name of the parent's first control, lower-cased, not by
         ' Me.Name. This assumes the screen is the first child of its parent.
         strControlName = Me.Parent.Controls(0).Name
@@ -961,26 +961,26 @@ Public Class ucBase
                 ' "ALR2_ConfigureRateSwitching" for level 2. An unmatched screen name leaves mode
                 ' 0 and type SecurityAccess (0), and neither is handled later, so nothing is
                 ' disabled.
-                strTempAttribute = "ALR" & strLevel.ToString & "_ConfigureRateSwitching"
+                strTempAttribute = "ALR" & intLevel.ToString & "_ConfigureRateSwitching"
                 intAccessCount = 1
 
             Case "ucenergyregistration"
                 intAccessType = AccessRightTypes.EnergyRegAccess
-                strTempAttribute = "ALR" & strLevel.ToString & "_ConfigureEnergyReg"
-                strTempAttribute1 = "ALR" & strLevel.ToString & "_CalcCheckSum"
+                strTempAttribute = "ALR" & intLevel.ToString & "_ConfigureEnergyReg"
+                strTempAttribute1 = "ALR" & intLevel.ToString & "_CalcCheckSum"
                 intAccessCount = -1
 
                 '------------------------------- Display Configuration -------------------------------
             Case "ucdisplays"
                 intAccessType = AccessRightTypes.DisplayAccess
-                strTempAttribute = "ALR" & strLevel.ToString & "_ConfigureDisplays"
+                strTempAttribute = "ALR" & intLevel.ToString & "_ConfigureDisplays"
                 intAccessCount = 1
 
                 '----------------------------- System Configuration ---------------------------------
 
             Case "ucmaxdemand"
                 intAccessType = AccessRightTypes.MaxDemand
-                strTempAttribute = "ALR" & strLevel.ToString & "_ConfigureMaxDemand"
+                strTempAttribute = "ALR" & intLevel.ToString & "_ConfigureMaxDemand"
                 intAccessCount = 1
 
             Case "ucsystemoptions"
@@ -988,13 +988,13 @@ Public Class ucBase
                 intAccessCount = 5
 
             Case "uccommunicationoptions"
-                strTempAttribute = "ALR" & strLevel.ToString & "_ConfigureCommsOpt"
-                strTempAttribute1 = "ALR" & strLevel.ToString & "_AllowElectInterface"
-                strTempAttribute2 = "ALR" & strLevel.ToString & "a_Allow Enabled/Disabled MDTP"
+                strTempAttribute = "ALR" & intLevel.ToString & "_ConfigureCommsOpt"
+                strTempAttribute1 = "ALR" & intLevel.ToString & "_AllowElectInterface"
+                strTempAttribute2 = "ALR" & intLevel.ToString & "a_Allow Enabled/Disabled MDTP"
                 intAccessType = AccessRightTypes.CommunicationOptions
                 intAccessCount = 7
             Case "ucpulsedoutput"
-                strTempAttribute = "ALR" & strLevel.ToString & "_ConfigurePulseOutput"
+                strTempAttribute = "ALR" & intLevel.ToString & "_ConfigurePulseOutput"
                 intAccessType = AccessRightTypes.PulsedOutput
                 intAccessCount = 1
             Case "ucdaylightsaving"
@@ -1003,32 +1003,32 @@ Public Class ucBase
 
 
             Case "ucloadprofiling"
-                strTempAttribute = "ALR" & strLevel.ToString & "a_AllowLPConfig"
+                strTempAttribute = "ALR" & intLevel.ToString & "a_AllowLPConfig"
                 intAccessType = AccessRightTypes.LoadProfiling
                 intAccessCount = 1
             Case "uctou"
-                strTempAttribute = "ALR" & strLevel.ToString & "a_AllowTOU1Config"
-                strTempAttribute1 = "ALR" & strLevel.ToString & "a_AllowTOU2Config"
-                strTempAttribute2 = "ALR" & strLevel.ToString & "a_AllowEmergencyTOUConfig"
+                strTempAttribute = "ALR" & intLevel.ToString & "a_AllowTOU1Config"
+                strTempAttribute1 = "ALR" & intLevel.ToString & "a_AllowTOU2Config"
+                strTempAttribute2 = "ALR" & intLevel.ToString & "a_AllowEmergencyTOUConfig"
                 intAccessType = AccessRightTypes.TOU
                 intAccessCount = 3
                 '-------------------------------- Entry Tables Tab -----------------------------------
             Case "ucentrytables"
-                strTempAttribute = "ALR" & strLevel.ToString & "a_AllowEntryTableConfig"
-                strTempAttribute1 = "ALR" & strLevel.ToString & "a_AllowEREntryTableConfig"
-                strTempAttribute2 = "ALR" & strLevel.ToString & "a_AllowMDEntryTableConfig"
+                strTempAttribute = "ALR" & intLevel.ToString & "a_AllowEntryTableConfig"
+                strTempAttribute1 = "ALR" & intLevel.ToString & "a_AllowEREntryTableConfig"
+                strTempAttribute2 = "ALR" & intLevel.ToString & "a_AllowMDEntryTableConfig"
                 intAccessType = AccessRightTypes.EntryTables
                 intAccessCount = 4
             Case "uctamperevent"
-                strTempAttribute = "ALR" & strLevel.ToString & "a_AllowTamperEventConfig"
+                strTempAttribute = "ALR" & intLevel.ToString & "a_AllowTamperEventConfig"
                 intAccessType = AccessRightTypes.TamperEvent
                 intAccessCount = 1
             Case "ucpreviousbilling"
-                strTempAttribute = "ALR" & strLevel.ToString & "_AllowBillingConfig"
+                strTempAttribute = "ALR" & intLevel.ToString & "_AllowBillingConfig"
                 intAccessType = AccessRightTypes.PreviousBilling
                 intAccessCount = 1
             Case "ucrelayoperation"
-                strTempAttribute = "ALR" & strLevel.ToString & "a_AllowRelayConfig"
+                strTempAttribute = "ALR" & intLevel.ToString & "a_AllowRelayConfig"
                 intAccessType = AccessRightTypes.RelayOperation
                 intAccessCount = 1
 
@@ -1570,8 +1570,7 @@ Public Class ucBase
         Else
             strReturn = Hex(strValue).PadLeft(2, "0"c)
         End If
-        ConvertIntHex = strReturn
-        Return ConvertIntHex
+        Return strReturn
     End Function
 
     ''' <summary>
@@ -1594,8 +1593,7 @@ Public Class ucBase
             lngReturn = CType("&H" & strValue, Long)
         End If
 
-        ConvertHexInt = lngReturn.ToString
-        Return ConvertHexInt
+        Return lngReturn.ToString
     End Function
 
 
