@@ -1,7 +1,7 @@
 Option Explicit On
 
 Imports PrireVik.MUT.Data_Services
-Imports PrireVik.MUT.SQL_Services
+Imports PrireVik.MUT.RLC_SQL_Services
 Imports PrireVik.MUT.User
 Imports PrireVik.MUT.Meter
 Imports PrireVik.MUT.Communications
