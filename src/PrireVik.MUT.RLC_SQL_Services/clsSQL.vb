@@ -363,7 +363,7 @@ Public Class clsSQL
             ' Unlike the lookup methods, ObjectName and ID are passed here without lowercasing.
             mobjDBConnector.AddParamToCollection(objParamNames, "@objname", SqlDbType.NVarChar, ParameterDirection.Input, 100, ObjectName)
             mobjDBConnector.AddParamToCollection(objParamNames, "@IdentifierID", SqlDbType.NVarChar, ParameterDirection.Input, 50, ID)
-            mobjDBConnector.AddParamToCollection(objParamNames, "@Languagesid", SqlDbType.Int, ParameterDirection.Input, Convert.ToInt32(LangID))
+            mobjDBConnector.AddParamToCollection(objParamNames, "@Languagesid", SqlDbType.Int, ParameterDirection.Input, LangID)
             mobjDBConnector.AddParamToCollection(objParamNames, "@DisplayText", SqlDbType.NVarChar, ParameterDirection.Input, 250, DisTxt)
 
             eException = mobjDBConnector.RunStoredProcedure(STR_PROCEDURENAME, objParamNames, LangDataSet)
@@ -743,7 +743,7 @@ Public Class clsSQL
         Dim objParamNames As ArrayList
         Dim objDataset As DataSet
         Dim eException As Exception
-        Dim sharp As Short
+        Dim shtUsernameLength As Short
         Const STR_PROCEDURENAME As String = "FetchFormValues"
 
         Const STR_CRITICALERROR1 As String = "FRM100:"
@@ -754,7 +754,7 @@ Public Class clsSQL
             objParamNames = New ArrayList
             objDataset = New DataSet
 
-            sharp = CShort(strUser.Length)
+            shtUsernameLength = CShort(strUser.Length)
 
             If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUser)
@@ -799,12 +799,12 @@ Public Class clsSQL
             ' ADD TO FORMS TABLE
             If mobjDBConnector Is Nothing Then initAmpyObject()
             mobjDBConnector.AddParamToCollection(objParamNames, "@Username", SqlDbType.NVarChar, ParameterDirection.Input, 50, strUsername)
-            mobjDBConnector.AddParamToCollection(objParamNames, "@MainTop", SqlDbType.Int, ParameterDirection.Input, CType(intMainTop, Integer))
-            mobjDBConnector.AddParamToCollection(objParamNames, "@MainLeft", SqlDbType.Int, ParameterDirection.Input, CType(intMainLeft, Integer))
-            mobjDBConnector.AddParamToCollection(objParamNames, "@IoTop", SqlDbType.Int, ParameterDirection.Input, CType(intIOTop, Integer))
-            mobjDBConnector.AddParamToCollection(objParamNames, "@IoLeft", SqlDbType.Int, ParameterDirection.Input, CType(intIOLeft, Integer))
-            mobjDBConnector.AddParamToCollection(objParamNames, "@ObjectTop", SqlDbType.Int, ParameterDirection.Input, CType(intObjectTop, Integer))
-            mobjDBConnector.AddParamToCollection(objParamNames, "@ObjectLeft", SqlDbType.Int, ParameterDirection.Input, CType(intObjectLeft, Integer))
+            mobjDBConnector.AddParamToCollection(objParamNames, "@MainTop", SqlDbType.Int, ParameterDirection.Input, intMainTop)
+            mobjDBConnector.AddParamToCollection(objParamNames, "@MainLeft", SqlDbType.Int, ParameterDirection.Input, intMainLeft)
+            mobjDBConnector.AddParamToCollection(objParamNames, "@IoTop", SqlDbType.Int, ParameterDirection.Input, intIOTop)
+            mobjDBConnector.AddParamToCollection(objParamNames, "@IoLeft", SqlDbType.Int, ParameterDirection.Input, intIOLeft)
+            mobjDBConnector.AddParamToCollection(objParamNames, "@ObjectTop", SqlDbType.Int, ParameterDirection.Input, intObjectTop)
+            mobjDBConnector.AddParamToCollection(objParamNames, "@ObjectLeft", SqlDbType.Int, ParameterDirection.Input, intObjectLeft)
             ' A Nothing path is replaced with an empty string before binding, so the procedure
             ' receives "" rather than a missing value for these three fields.
             If strCbmPath Is Nothing Then strCbmPath = ""
@@ -1253,7 +1253,7 @@ Public Class clsSQL
     End Function
 
     'Load the ConfigBytes Information from DB. Output: both ConfigBytes address, meter type, byte lengths
-    Public Function GetConfigBytesAddressInfo(ByVal strSignOn As String, ByRef strHWBytesAddress As String, ByRef strSWBytesAddress As String, ByRef blnRLCMeter As Boolean, ByRef strHWByteLen As Integer, ByRef strSWByteLen As Integer) As Boolean
+    Public Function GetConfigBytesAddressInfo(ByVal strSignOn As String, ByRef strHWBytesAddress As String, ByRef strSWBytesAddress As String, ByRef blnRLCMeter As Boolean, ByRef intHWByteLen As Integer, ByRef intSWByteLen As Integer) As Boolean
         Dim objParamNames As ArrayList
         Dim drData As DataRow
         Dim dsData As DataSet
@@ -1282,8 +1282,8 @@ Public Class clsSQL
                     ' returns False. Any ByRef outputs assigned above the failing cast have
                     ' already been changed by then.
                     blnRLCMeter = CType(drData("RLCMeterType"), Boolean)
-                    strHWByteLen = CType(drData("HWByteLen"), Integer)
-                    strSWByteLen = CType(drData("SWByteLen"), Integer)
+                    intHWByteLen = CType(drData("HWByteLen"), Integer)
+                    intSWByteLen = CType(drData("SWByteLen"), Integer)
                 Else
                     ' This message has a comma-separated form, unlike the others. For a sign-on of
                     ' "X1" CurrentError reads "msgUnknownSignOn,Unknown SignOn,X1 : CONFIG200:
@@ -1424,15 +1424,15 @@ Public Class clsSQL
                 ' The procedure takes numbers, not booleans. Config mode is sent as 1 or 0, and
                 ' @MeterBrand as 2 when blnLGMeterType is True, otherwise 1.
                 If blnConfigMode Then
-                    .AddParamToCollection(objParamNames, "@Config", SqlDbType.SmallInt, ParameterDirection.Input, CInt(1))
+                    .AddParamToCollection(objParamNames, "@Config", SqlDbType.SmallInt, ParameterDirection.Input, 1)
                 Else
-                    .AddParamToCollection(objParamNames, "@Config", SqlDbType.SmallInt, ParameterDirection.Input, CInt(0))
+                    .AddParamToCollection(objParamNames, "@Config", SqlDbType.SmallInt, ParameterDirection.Input, 0)
                 End If
 
                 If blnLGMeterType Then
-                    .AddParamToCollection(objParamNames, "@MeterBrand", SqlDbType.SmallInt, ParameterDirection.Input, CInt(2))
+                    .AddParamToCollection(objParamNames, "@MeterBrand", SqlDbType.SmallInt, ParameterDirection.Input, 2)
                 Else
-                    .AddParamToCollection(objParamNames, "@MeterBrand", SqlDbType.SmallInt, ParameterDirection.Input, CInt(1))
+                    .AddParamToCollection(objParamNames, "@MeterBrand", SqlDbType.SmallInt, ParameterDirection.Input, 1)
                 End If
 
                 ' The FRAM byte string is sent whole, unlike strHWByte above, which is cut to two
@@ -1515,7 +1515,7 @@ Public Class clsSQL
             dsData = New DataSet
 
             If mobjDBConnector Is Nothing Then initAmpyObject()
-            mobjDBConnector.AddParamToCollection(objParamNames, "@CoreHWOptionId", SqlDbType.Int, ParameterDirection.Input, CType(intCoreHWOptionId, Integer)) 'Input intCoreHWOptionId
+            mobjDBConnector.AddParamToCollection(objParamNames, "@CoreHWOptionId", SqlDbType.Int, ParameterDirection.Input, intCoreHWOptionId) 'Input intCoreHWOptionId
 
             eException = mobjDBConnector.RunStoredProcedure("GetMiscOptions", objParamNames, dsData)
 
